@@ -1,0 +1,38 @@
+using System;
+using System.Linq;
+using Microsoft.AnalysisServices;
+
+namespace VALMEDEX
+{
+    #region AMO_Database_Assembly
+    /// <summary>
+    /// Wraps one assembly of a database; it stays unset if the database is null, its server is
+    /// disconnected or the ID is absent.
+    /// </summary>
+    public class AMO_Database_Assembly
+    {
+
+        #region AMO_Database_Assembly variables
+        private Microsoft.AnalysisServices.Assembly amoassembly = null;
+        #endregion
+
+        #region AMO_Database_Assembly functions
+
+        public void SetAMODatabaseAssembly(AMO_Database Datebase, string AssemblyID)
+        {
+            if (Datebase != null)
+            {
+                AMO_Server DBServer = Datebase.AMOServer();
+                if (DBServer.Isconnected())
+                {
+                    if (Datebase.amodatabase().Assemblies.Contains(AssemblyID))
+                    {
+                        amoassembly = Datebase.amodatabase().Assemblies.Find(AssemblyID);
+                    }
+                }
+            }
+        }
+        #endregion
+    }
+    #endregion
+}
