@@ -33,7 +33,7 @@ Public  Class VALMEDEX_Explorer
         TreeViewSSAS.PathSeparator = ":"
         TreeViewSSAS.ImageList = pImageList.ObjectImageList
         TabControl.ImageList = pImageList.ObjectImageList
-        TreeViewSSAS.ContextMenuStrip = pContextMenu.ToolStrip
+        TreeViewSSAS.ContextMenuStrip = pContextMenu.ContextMenu
 
 
         StatusStrip.Items.Add("version:" & Me.ProductVersion.ToString)

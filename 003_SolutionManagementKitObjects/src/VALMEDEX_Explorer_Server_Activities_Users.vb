@@ -399,7 +399,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
         If IsNothing(pTreeNodeActivities) Then
             pTreeNodeActivities = New TreeNode
             oTreeNode = New VALMEDEX_Explorer_TreeNode("Users", "Users", VALMEDEX_Explorer_Icons.Users)
-            pTreeNodeActivities = oTreeNode.TreeNode
+            pTreeNodeActivities = oTreeNode.ObjectTreeNode
         End If
         Select Case LevelID
             Case 1
@@ -420,7 +420,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                     If pTreeNodeActivities.Nodes.ContainsKey(sUserName) Then
                     Else 'Add
                         oTreeNode = New VALMEDEX_Explorer_TreeNode(sUserName, sUserName, VALMEDEX_Explorer_Icons.User)
-                        pTreeNodeActivities.Nodes.Add(oTreeNode.TreeNode)
+                        pTreeNodeActivities.Nodes.Add(oTreeNode.ObjectTreeNode)
                     End If
                 Next
             Case 2
@@ -441,10 +441,10 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                             Do While ADOMD_Reader_2.Read
                                 ' Each session node uses its connection ID as both key and text.
                                 Dim oTreeNodeSession As New VALMEDEX_Explorer_TreeNode(ADOMD_Reader_2("SESSION_CONNECTION_ID"), ADOMD_Reader_2("SESSION_CONNECTION_ID"), VALMEDEX_Explorer_Icons.User)
-                                oTreeNodeUser.TreeNode.Nodes.Add(oTreeNodeSession.TreeNode)
+                                oTreeNodeUser.ObjectTreeNode.Nodes.Add(oTreeNodeSession.ObjectTreeNode)
                             Loop
-                            oTreeNodeUser.TreeNode.Text = oTreeNodeUser.TreeNode.Text
-                            pTreeNodeActivities.Nodes.Add(oTreeNodeUser.TreeNode)
+                            oTreeNodeUser.ObjectTreeNode.Text = oTreeNodeUser.ObjectTreeNode.Text
+                            pTreeNodeActivities.Nodes.Add(oTreeNodeUser.ObjectTreeNode)
                         Catch ex As Exception
                             Debug.WriteLine(ex.Message)
                         End Try

@@ -40,7 +40,7 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
     End Property
     Public Property SSAS_Server_Node() As TreeNode
         Get
-            Return pTreeNodeServer.Node
+            Return pTreeNodeServer.ObjectTreeNode
         End Get
         Set(ByVal value As TreeNode)
             ' Only the Name, Text and ImageIndex of value are passed on. A new wrapper node is
@@ -71,11 +71,11 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
             pServerIndex = SSAS_Server.SessionID
 
             pTreeNodeServer = New VALMEDEX_Explorer_TreeNode(Me.SSAS_Server_Index, Me.SSAS_Server.Name, 2)
-            pTreeNodeServer.Node.ToolTipText = SSAS_Server.ProductName & " " & SSAS_Server.Version
+            pTreeNodeServer.ObjectTreeNode.ToolTipText = SSAS_Server.ProductName & " " & SSAS_Server.Version
 
         Else
             pTreeNodeServer = New VALMEDEX_Explorer_TreeNode(SSAS_Server_Index, SSAS_Server.Name & "(Not Connected)", 8)
-            pTreeNodeServer.Node.ToolTipText = "Connection could not be made"
+            pTreeNodeServer.ObjectTreeNode.ToolTipText = "Connection could not be made"
         End If
         'Databases
 
@@ -84,32 +84,32 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
         ' Each folder gets one placeholder child so that the tree shows an expand glyph before
         ' anything is loaded. Expand clears it and fills in the real objects.
         gVALMEDEX_Explorer_Tree = New VALMEDEX_Explorer_TreeNode("DataBases", "DataBases...", 4)
-        pTreeNodeFolder.Node.Nodes.Add(gVALMEDEX_Explorer_Tree.Node)
+        pTreeNodeFolder.ObjectTreeNode.Nodes.Add(gVALMEDEX_Explorer_Tree.ObjectTreeNode)
 
-        pTreeNodeServer.Node.Nodes.Add(pTreeNodeFolder.Node)
+        pTreeNodeServer.ObjectTreeNode.Nodes.Add(pTreeNodeFolder.ObjectTreeNode)
 
         'Assemblies
 
         pTreeNodeFolder = New VALMEDEX_Explorer_TreeNode("Assemblies", "Assemblies", 11)
 
         gVALMEDEX_Explorer_Tree = New VALMEDEX_Explorer_TreeNode("Assemblies", "Assemblies...", 4)
-        pTreeNodeFolder.Node.Nodes.Add(gVALMEDEX_Explorer_Tree.Node)
+        pTreeNodeFolder.ObjectTreeNode.Nodes.Add(gVALMEDEX_Explorer_Tree.ObjectTreeNode)
 
-        pTreeNodeServer.Node.Nodes.Add(pTreeNodeFolder.Node)
+        pTreeNodeServer.ObjectTreeNode.Nodes.Add(pTreeNodeFolder.ObjectTreeNode)
 
         'Traces
 
         pTreeNodeFolder = New VALMEDEX_Explorer_TreeNode("Traces", "Traces", 11)
 
         gVALMEDEX_Explorer_Tree = New VALMEDEX_Explorer_TreeNode("Traces", "Traces...", 4)
-        pTreeNodeFolder.Node.Nodes.Add(gVALMEDEX_Explorer_Tree.Node)
+        pTreeNodeFolder.ObjectTreeNode.Nodes.Add(gVALMEDEX_Explorer_Tree.ObjectTreeNode)
 
-        pTreeNodeServer.Node.Nodes.Add(pTreeNodeFolder.Node)
+        pTreeNodeServer.ObjectTreeNode.Nodes.Add(pTreeNodeFolder.ObjectTreeNode)
 
         'Activities
 
         pTreeNodeFolder = New VALMEDEX_Explorer_TreeNode("Activities", "Activities", 18)
-        pTreeNodeServer.Node.Nodes.Add(pTreeNodeFolder.Node)
+        pTreeNodeServer.ObjectTreeNode.Nodes.Add(pTreeNodeFolder.ObjectTreeNode)
 
         ' Activities is built from the same connection string, even when the server did not
         ' connect.
@@ -177,10 +177,10 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
                         ' The list is cleared before refilling, so repeated expansion does not
                         ' stack duplicate nodes. The folder's key is "Databases" and this looks it
                         ' up as "DataBases"; TreeNodeCollection key lookup ignores case.
-                        pTreeNodeServer.Node.Nodes.Item("DataBases").Nodes.Clear()
+                        pTreeNodeServer.ObjectTreeNode.Nodes.Item("DataBases").Nodes.Clear()
                         For Each gSSAS_DataBase1 As Microsoft.AnalysisServices.Database In SSAS_Server.Databases
                             gSSAS_DataBase = New VALMEDEX_Explorer_DataBases(Me.SSAS_Server, gSSAS_DataBase1)
-                            pTreeNodeServer.Node.Nodes.Item("DataBases").Nodes.Add(gSSAS_DataBase.SSAS_DataBase_Node)
+                            pTreeNodeServer.ObjectTreeNode.Nodes.Item("DataBases").Nodes.Add(gSSAS_DataBase.SSAS_DataBase_Node)
                             ' The first wrapper stored for an index is kept. On later expansions
                             ' the tree shows the node of a fresh wrapper, while pslDataBases still
                             ' holds the first one, which is the one used by level 3 and by
@@ -190,27 +190,27 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
                             End If
                         Next
 
-                        pTreeNodeServer.Node.Nodes.Item("Assemblies").Nodes.Clear()
+                        pTreeNodeServer.ObjectTreeNode.Nodes.Item("Assemblies").Nodes.Clear()
                         For Each gSSAS_Assembly1 As Microsoft.AnalysisServices.Assembly In SSAS_Server.Assemblies
                             gSSAS_Assembly = New VALMEDEX_Explorer_Assemblies(Me.SSAS_Server, gSSAS_Assembly1)
-                            pTreeNodeServer.Node.Nodes.Item("Assemblies").Nodes.Add(gSSAS_Assembly.SSAS_DataBase_Node)
+                            pTreeNodeServer.ObjectTreeNode.Nodes.Item("Assemblies").Nodes.Add(gSSAS_Assembly.SSAS_DataBase_Node)
                             If Me.pslAssemblies.ContainsKey(gSSAS_Assembly.SSAS_Assembly_Index) = False Then
                                 Me.pslAssemblies.Add(gSSAS_Assembly.SSAS_Assembly_Index, gSSAS_Assembly)
                             End If
                         Next
 
-                        pTreeNodeServer.Node.Nodes.Item("Traces").Nodes.Clear()
+                        pTreeNodeServer.ObjectTreeNode.Nodes.Item("Traces").Nodes.Clear()
                         For Each gSSAS_Trace1 As Microsoft.AnalysisServices.Trace In SSAS_Server.Traces
                             gSSAS_Trace = New VALMEDEX_Explorer_Traces(Me.SSAS_Server, gSSAS_Trace1)
-                            pTreeNodeServer.Node.Nodes.Item("Traces").Nodes.Add(gSSAS_Trace.SSAS_DataBase_Node)
+                            pTreeNodeServer.ObjectTreeNode.Nodes.Item("Traces").Nodes.Add(gSSAS_Trace.SSAS_DataBase_Node)
 
                             If Me.pslTraces.ContainsKey(gSSAS_Trace.SSAS_Trace_Index) = False Then
                                 Me.pslTraces.Add(gSSAS_Trace.SSAS_Trace_Index, gSSAS_Trace)
                             End If
                         Next
                         'Server Activities
-                        pTreeNodeServer.Node.Nodes.Item("Activities").Nodes.Clear()
-                        pTreeNodeServer.Node.Nodes.Item("Activities").Nodes.Add(Me.pVALMEDEX_Explorer_Server_Activities_Users(LevelID, FullPath))
+                        pTreeNodeServer.ObjectTreeNode.Nodes.Item("Activities").Nodes.Clear()
+                        pTreeNodeServer.ObjectTreeNode.Nodes.Item("Activities").Nodes.Add(Me.pVALMEDEX_Explorer_Server_Activities_Users(LevelID, FullPath))
                     Else
                         Exit Sub
                     End If
@@ -224,9 +224,9 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
                                 If icount > 0 Then
                                     Exit Select
                                 End If
-                                pTreeNodeServer.Node.Nodes.Item("Activities").Nodes.Clear()
+                                pTreeNodeServer.ObjectTreeNode.Nodes.Item("Activities").Nodes.Clear()
                                 icount += 1
-                                pTreeNodeServer.Node.Nodes.Item("Activities").Nodes.Add(Me.pVALMEDEX_Explorer_Server_Activities_Users(LevelID, FullPath))
+                                pTreeNodeServer.ObjectTreeNode.Nodes.Item("Activities").Nodes.Add(Me.pVALMEDEX_Explorer_Server_Activities_Users(LevelID, FullPath))
                             Case Else
                         End Select
                     End If
