@@ -412,12 +412,12 @@ Public Class VALMEDEX_Explorer_DataBases
 
                             For Each oSSAS_DataSource As DataSource In Me.SSAS_DataBase.DataSources
                                 ' SortedList.Add throws on a duplicate key, so an existing ID is
-                                ' skipped. The tree node's key and text are both the data source
-                                ' ID.
+                                ' not stored again; the cleared folder gets every node back. The
+                                ' tree node's key and text are both the data source ID.
                                 If Not pslDatasources.ContainsKey(oSSAS_DataSource.ID) Then
                                     pslDatasources.Add(oSSAS_DataSource.ID, oSSAS_DataSource)
-                                    Me.pTreeNode_DataSource.Nodes.Add(oSSAS_DataSource.ID)
                                 End If
+                                Me.pTreeNode_DataSource.Nodes.Add(oSSAS_DataSource.ID)
                             Next
 
                         Case Else

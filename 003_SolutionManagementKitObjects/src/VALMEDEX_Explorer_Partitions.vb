@@ -91,6 +91,7 @@ Public Class VALMEDEX_Explorer_Partitions
         RaiseEvent pRefreshed(pVALMEDEX_Explorer_ListViewGeneric.ObjectPropertyPage, pVALMEDEX_Explorer_ListViewGeneric.ObjectPropertyPageItem)
     End Sub
     Private Sub SetTreeNode()
+        If IsNothing(pSSAS_Partition_TreeNode) Then pSSAS_Partition_TreeNode = New VALMEDEX_Explorer_TreeNode(SSAS_Partition.ID, SSAS_Partition.Name, 16).ObjectTreeNode
     End Sub
     Private Sub SetListviewItems()
         Dim i As Integer = 0
@@ -198,11 +199,11 @@ Public Class VALMEDEX_Explorer_Partitions
     End Function
 
     ''' <summary>
-    ''' A refresh thread starts only when pThreadActive is set and no PThread is recorded, so at
-    ''' most one refresh thread exists at a time.
+    ''' A refresh thread starts only when no refresh is active and no PThread is recorded, so at
+    ''' most one refresh thread exists at a time; pThreadActive stays set until Refreshed is raised.
     ''' </summary>
     Private Sub pTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles pTimer.Elapsed
-        If pThreadActive Then
+        If Not pThreadActive Then
             If IsNothing(PThread) Then
                 pThreadActive = True
                 PThread = New System.Threading.Thread(AddressOf SetListViewBasics)

@@ -196,7 +196,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                         If intIcon = 0 Then
                             If IsNothing(oListViewItem) Then
                                 oListViewItem = New ListViewItem
-                                oListViewItem.Name = .Name
+                                oListViewItem.Name = Name
                                 oListViewItem.Text = GetColumnData(LevelID, Name, sColumnID(0)).ToString
                             Else
                                 oListViewItem.SubItems.Clear()

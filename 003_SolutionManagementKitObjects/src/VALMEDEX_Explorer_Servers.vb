@@ -181,13 +181,9 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
                         For Each gSSAS_DataBase1 As Microsoft.AnalysisServices.Database In SSAS_Server.Databases
                             gSSAS_DataBase = New VALMEDEX_Explorer_DataBases(Me.SSAS_Server, gSSAS_DataBase1)
                             pTreeNodeServer.ObjectTreeNode.Nodes.Item("DataBases").Nodes.Add(gSSAS_DataBase.SSAS_DataBase_Node)
-                            ' The first wrapper stored for an index is kept. On later expansions
-                            ' the tree shows the node of a fresh wrapper, while pslDataBases still
-                            ' holds the first one, which is the one used by level 3 and by
-                            ' PropertiesPage.
-                            If Me.pslDataBases.ContainsKey(gSSAS_DataBase.SSAS_DataBase_Index) = False Then
-                                Me.pslDataBases.Add(gSSAS_DataBase.SSAS_DataBase_Index, gSSAS_DataBase)
-                            End If
+                            ' The wrapper whose node the tree shows replaces the one stored
+                            ' before, so level 3 and PropertiesPage reach the node in the tree.
+                            Me.pslDataBases(gSSAS_DataBase.SSAS_DataBase_Index) = gSSAS_DataBase
                         Next
 
                         pTreeNodeServer.ObjectTreeNode.Nodes.Item("Assemblies").Nodes.Clear()
