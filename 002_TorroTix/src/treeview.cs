@@ -1639,7 +1639,40 @@ namespace TorroTix
 
         private void Treeviewproperties_level_3_AS_Assembly(TreeNode ben, string[] sList, Treeview_Properties tvp)
         {
-
+            // One row for the selected assembly, raised only when its object is found.
+            if (treelevel1.ContainsKey(ben.FullPath))
+            {
+                AMO_Key amok = (AMO_Key)treelevel1[ben.FullPath];
+                if (amok.LevelObject is Microsoft.AnalysisServices.Assembly)
+                {
+                    Microsoft.AnalysisServices.Assembly a_a = (Microsoft.AnalysisServices.Assembly)amok.LevelObject;
+                    tvp.imagekey = "Assembly.ico";
+                    tvp.winlist.Columns.Add("Assembly");
+                    tvp.winlist.Columns.Add("Description");
+                    tvp.winlist.Columns.Add("CreatedTimestamp");
+                    tvp.winlist.Columns.Add("LastSchemaUpdate");
+                    ListViewItem newnode = new ListViewItem();
+                    newnode.Name = a_a.Name;
+                    newnode.Text = a_a.Name;
+                    newnode.ImageKey = "Assembly.ico";
+                    newnode.SubItems.Add(a_a.Description);
+                    newnode.SubItems.Add(a_a.CreatedTimestamp.ToString());
+                    newnode.SubItems.Add(a_a.LastSchemaUpdate.ToString());
+                    if (a_a.IsLoaded)
+                    {
+                        newnode.BackColor = Color.Transparent;
+                        newnode.ForeColor = Color.Black;
+                    }
+                    else
+                    {
+                        newnode.BackColor = Color.Red;
+                        newnode.ForeColor = Color.White;
+                    }
+                    tvp.winlist.Items.Add(newnode);
+                    gtvp = tvp;
+                    this.tvs(this, tvp);
+                }
+            }
         }
         private void Treeviewproperties_level_3_AS_Database(TreeNode ben, string[] sList, Treeview_Properties tvp)
         {
@@ -1717,7 +1750,25 @@ namespace TorroTix
 
         private void Treeviewproperties_level_3_AS_Roles(TreeNode ben, string[] sList, Treeview_Properties tvp)
         {
-
+            // The role's sub-folders with their counts; Members is the only one.
+            tvp.imagekey = "users.ico";
+            tvp.winlist.Columns.Add("Name");
+            tvp.winlist.Columns.Add("Count");
+            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            {
+                sList = pathlist(n.FullPath);
+                ListViewItem newnode = new ListViewItem();
+                if (treelevel1.ContainsKey(ben.Name) && ((AMO_Key)treelevel1[ben.Name]).LevelObject is VALMEDEX.AMO_Roles && sList[4] == Members)
+                {
+                    newnode.SubItems.Add(((AMO_Roles)((AMO_Key)treelevel1[ben.Name]).LevelObject).Members().Count.ToString());
+                }
+                newnode.Name = n.Name;
+                newnode.Text = n.Text;
+                newnode.ImageKey = "folder.ico";
+                tvp.winlist.Items.Add(newnode);
+            }
+            gtvp = tvp;
+            this.tvs(this, tvp);
         }
         private void Treeviewproperties_level_3_AS_Traces(TreeNode ben, string[] sList, Treeview_Properties tvp)
         {
@@ -1900,11 +1951,25 @@ namespace TorroTix
         }
         private void Treeviewproperties_level_4_AS_Database(TreeNode ben, string[] sList, Treeview_Properties tvp)
         {
+            // One row per object in the selected sub-folder, each with its icon in the tree.
+            tvp.imagekey = ben.ImageKey;
+            tvp.winlist.Columns.Add(ben.Text);
+            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            {
+                ListViewItem newnode = new ListViewItem();
+                newnode.Name = n.Name;
+                newnode.Text = n.Text;
+                newnode.ImageKey = n.ImageKey;
+                tvp.winlist.Items.Add(newnode);
+            }
+            gtvp = tvp;
+            this.tvs(this, tvp);
         }
 
         private void Treeviewproperties_level_4_AS_Roles(TreeNode ben, string[] sList, Treeview_Properties tvp)
         {
-
+            // A role's Members folder lists its members as a database sub-folder lists its objects.
+            Treeviewproperties_level_4_AS_Database(ben, sList, tvp);
         }
         private void Treeviewproperties_level_4_AS_Traces(TreeNode ben, string[] sList, Treeview_Properties tvp)
         {
