@@ -113,7 +113,7 @@ namespace TorroTix.Tests
 
             TreeNode inventory = Open(Root + @"\Databases\Inventory");
 
-            Assert.Equal(0, inventory.Nodes[Root + @"\Databases\Inventory\Cubes"].Nodes.Count);
+            Assert.Empty(inventory.Nodes[Root + @"\Databases\Inventory\Cubes"].Nodes);
             Assert.Equal(new[] { "Dummy" }, Texts(inventory.Nodes[Root + @"\Databases\Inventory\Dimensions"]));
         }
 
