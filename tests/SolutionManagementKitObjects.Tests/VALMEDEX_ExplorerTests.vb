@@ -1,7 +1,3 @@
-Imports System.Reflection
-Imports Solution_Management_Kit_Objects
-Imports Xunit
-
 ' The stand-in server's session table is shared by every test of the run.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

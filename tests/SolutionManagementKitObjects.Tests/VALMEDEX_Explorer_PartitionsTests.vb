@@ -1,8 +1,3 @@
-Imports System.Threading
-Imports Microsoft.AnalysisServices
-Imports Solution_Management_Kit_Objects
-Imports Xunit
-
 Public Class VALMEDEX_Explorer_PartitionsTests
     Private ReadOnly oPartitions As VALMEDEX_Explorer_Partitions
 
@@ -37,7 +32,7 @@ Public Class VALMEDEX_Explorer_PartitionsTests
     <Fact>
     Public Sub AutoRefreshRefreshesThePageAndRaisesRefreshed()
         Dim oPage As ListView = oPartitions.SSAS_Partition_PropertyPage
-        Dim oRefreshed As New ManualResetEvent(False)
+        Dim oRefreshed As New Threading.ManualResetEvent(False)
         Dim oRaised As ListView = Nothing
         AddHandler oPartitions.Refreshed, Sub(sender, page, item)
                                               oRaised = page
