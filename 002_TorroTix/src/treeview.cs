@@ -1754,13 +1754,14 @@ namespace TorroTix
             tvp.imagekey = "users.ico";
             tvp.winlist.Columns.Add("Name");
             tvp.winlist.Columns.Add("Count");
+            AMO_Roles amor = treelevel1.ContainsKey(ben.Name) ? ((AMO_Key)treelevel1[ben.Name]).LevelObject as AMO_Roles : null;
             foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
             {
                 sList = pathlist(n.FullPath);
                 ListViewItem newnode = new ListViewItem();
-                if (treelevel1.ContainsKey(ben.Name) && ((AMO_Key)treelevel1[ben.Name]).LevelObject is VALMEDEX.AMO_Roles && sList[4] == Members)
+                if (amor != null && sList[4] == Members)
                 {
-                    newnode.SubItems.Add(((AMO_Roles)((AMO_Key)treelevel1[ben.Name]).LevelObject).Members().Count.ToString());
+                    newnode.SubItems.Add(amor.Members().Count.ToString());
                 }
                 newnode.Name = n.Name;
                 newnode.Text = n.Text;
