@@ -5,7 +5,8 @@ namespace TorroTix.Example
 {
     /// <summary>
     /// Hosts the treeview on the left and the details list it raises on the right; the servers
-    /// named on the command line (default "localhost") are added on start.
+    /// named on the command line (default "localhost") are added on start; one that cannot be reached
+    /// is reported and the others are still added.
     /// </summary>
     public static class Program
     {
@@ -29,7 +30,14 @@ namespace TorroTix.Example
             };
             foreach (string name in args.Length > 0 ? args : new[] { "localhost" })
             {
-                tree.Addserver(name, "Analysis Service");
+                try
+                {
+                    tree.Addserver(name, "Analysis Service");
+                }
+                catch (Exception error)
+                {
+                    MessageBox.Show(error.Message + ": " + error.InnerException?.Message, "TorroTix");
+                }
             }
             Application.Run(form);
         }

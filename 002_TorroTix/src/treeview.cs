@@ -641,8 +641,9 @@ namespace TorroTix
         private void AddTreeLevel3ASSessions(TreeNode ben, string[] sList)
         {
             // sList[3] is the user segment. It is passed with "/" replaced by "\", because a "\"
-            // inside the segment would be split as the path separator. This uses the shared amocon
-            // field as last assigned.
+            // inside the segment would be split as the path separator. The sessions come from the
+            // server the user node is under.
+            amocon = (VALMEDEX.AMO_Server)treelevel0[sList[0] + '\\' + sList[1]];
             System.Collections.Generic.SortedList<string, AMO_Key> amoD = amocon.Sessions(sList[3].Replace("/", @"\"));
             foreach(AMO_Key n in amoD.Values)
             {
@@ -755,6 +756,10 @@ namespace TorroTix
             else if (sList[4] == Translations)
             {
                 AddTreeLevel4ASTranslations(ben, sList);
+            }
+            else if (sList[4] == DatabasePermissions)
+            {
+                AddTreeLevel4ASDatabasePermissions(ben, sList);
             }
         }
 
@@ -920,6 +925,25 @@ namespace TorroTix
                 foreach (AMO_Key n in tslist.Values)
                 {
                     AddTreeLevel4AsGeneral(ben, n, sList, true, "Roles.ico");
+                }
+            }
+        }
+
+        /// <summary>
+        /// To be used as server type AS level4 for Database Permissions
+        /// </summary>
+        /// <param name="ben">Full name of the node</param>
+        /// <param name="sList">path list</param>
+        private void AddTreeLevel4ASDatabasePermissions(TreeNode ben, string[] sList)
+        {
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Database amod = (AMO_Database)amok.LevelObject;
+            if (amod != null)
+            {
+                SortedList<string, VALMEDEX.AMO_Key> tslist = amod.DatabasePermissions();
+                foreach (AMO_Key n in tslist.Values)
+                {
+                    AddTreeLevel4AsGeneral(ben, n, sList, true, "Role.ico");
                 }
             }
         }

@@ -107,6 +107,25 @@ namespace TorroTix.Tests
         }
 
         [Fact]
+        public void TheDatabasePermissionsFolderListsTheDatabasesPermissions()
+        {
+            control.Addserver("localhost", "Analysis Service");
+
+            Assert.Equal(new[] { "DatabasePermission" }, Texts(Open(Root + @"\Databases\Sales\Database Permissions")));
+            Assert.Equal(new[] { "DatabasePermission" }, Column(Select(Root + @"\Databases\Sales\Database Permissions"), 0));
+        }
+
+        [Fact]
+        public void AUsersSessionsComeFromTheServerTheUserIsUnder()
+        {
+            control.Addserver("localhost", "Analysis Service");
+            Open(Root + @"\Activities");
+            Assert.Throws<Exception>(() => control.Addserver("nosuchserver", "Analysis Service"));
+
+            Assert.Equal(2, Open(Root + @"\Activities\CONTOSO/bob").Nodes.Count);
+        }
+
+        [Fact]
         public void AFolderWithNothingInItCannotBeExpanded()
         {
             control.Addserver("localhost", "Analysis Service");
