@@ -40,6 +40,16 @@ namespace Microsoft.AnalysisServices.AdomdClient
             session = server.Open(ConnectionString);
         }
 
+        /// <summary>Ends the connection's session on the server.</summary>
+        public void Close()
+        {
+            if (session != null)
+            {
+                host.Close(session);
+                session = null;
+            }
+        }
+
         /// <summary>A new, closed connection with the same connection string.</summary>
         public AdomdConnection Clone()
         {
@@ -51,7 +61,7 @@ namespace Microsoft.AnalysisServices.AdomdClient
             return new AdomdCommand(this);
         }
 
-        internal AdomdDataReader Run(string text)
+        internal AdomdDataReader Run(string text, CommandBehavior behavior)
         {
             if (session == null || session.Ended)
             {
@@ -60,7 +70,7 @@ namespace Microsoft.AnalysisServices.AdomdClient
             try
             {
                 host.Query(session, text, out string[] columns, out List<object[]> rows);
-                return new AdomdDataReader(columns, rows);
+                return new AdomdDataReader(columns, rows, (behavior & CommandBehavior.CloseConnection) != 0 ? this : null);
             }
             catch (FormatException ex)
             {
@@ -84,7 +94,13 @@ namespace Microsoft.AnalysisServices.AdomdClient
 
         public AdomdDataReader ExecuteReader()
         {
-            return connection.Run(CommandText);
+            return ExecuteReader(CommandBehavior.Default);
+        }
+
+        /// <summary>With CloseConnection, closing the reader closes the connection.</summary>
+        public AdomdDataReader ExecuteReader(CommandBehavior behavior)
+        {
+            return connection.Run(CommandText, behavior);
         }
     }
 
@@ -92,12 +108,14 @@ namespace Microsoft.AnalysisServices.AdomdClient
     {
         private readonly string[] columns;
         private readonly List<object[]> rows;
+        private readonly AdomdConnection closes;
         private int row = -1;
 
-        internal AdomdDataReader(string[] columns, List<object[]> rows)
+        internal AdomdDataReader(string[] columns, List<object[]> rows, AdomdConnection closes)
         {
             this.columns = columns;
             this.rows = rows;
+            this.closes = closes;
         }
 
         /// <summary>Always -1: the count is known only by reading the rows.</summary>
@@ -108,7 +126,10 @@ namespace Microsoft.AnalysisServices.AdomdClient
             return ++row < rows.Count;
         }
 
-        public void Close() { }
+        public void Close()
+        {
+            closes?.Close();
+        }
 
         public object GetValue(int ordinal)
         {

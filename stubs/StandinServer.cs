@@ -120,6 +120,16 @@ namespace Microsoft.AnalysisServices
             }
         }
 
+        /// <summary>Ends a session: it leaves the session table.</summary>
+        public void Close(StandinSession s)
+        {
+            lock (sessions)
+            {
+                s.Ended = true;
+                sessions.Remove(s);
+            }
+        }
+
         /// <summary>
         /// Runs a DMV statement on the caller's session:
         /// SELECT [DISTINCT] columns|* FROM table [WHERE col =|&lt;&gt; literal [AND ...]] [ORDER BY col].
@@ -220,8 +230,7 @@ namespace Microsoft.AnalysisServices
                     {
                         if (connection != null && s.ConnectionId.ToString(CultureInfo.InvariantCulture) == connection)
                         {
-                            s.Ended = true;
-                            sessions.Remove(s);
+                            Close(s);
                         }
                         else if (spid != null && s.Spid.ToString(CultureInfo.InvariantCulture) == spid)
                         {
