@@ -396,10 +396,16 @@ Public Class VALMEDEX_Explorer_DataBases
         If (LevelID - 1) < FullPath.Count Then
             'Current
             Select Case LevelID
-                ' Levels 1 and 2 have nothing to load here.
+                ' Level 1 has nothing to load here.
                 Case 1  'Pasta "Databases"
 
                 Case 2  'Databases/DataBase
+                    ' A collapse of the database clears its folders; the DataSource folder gets
+                    ' its placeholder back, closed, so that it can be expanded again.
+                    If Me.pTreeNode_DataSource.Nodes.Count = 0 Then
+                        Me.pTreeNode_DataSource.Nodes.Add(New TreeNode("DataSources..."))
+                        Me.pTreeNode_DataSource.Collapse()
+                    End If
 
                 Case 3  'Databases/DataBase/...
 

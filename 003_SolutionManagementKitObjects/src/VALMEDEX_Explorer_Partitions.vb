@@ -125,9 +125,9 @@ Public Class VALMEDEX_Explorer_Partitions
                 ' value in GetColumnData.
                 oData = Split(cLVCHeader.Name, ":")
 
-                ' The first column sets the item's key and text, but only when the item is new. An
-                ' existing item keeps its text and has its subitems cleared, and then the
-                ' remaining columns are appended in column order.
+                ' The first column sets the item's key and text when the item is new. An existing
+                ' item has its subitems cleared and its text set again, and then the remaining
+                ' columns are appended in column order.
                 If i = 0 Then
                     'set the name & the text
                     If IsNothing(cLVItem_Child0) Then
@@ -136,6 +136,7 @@ Public Class VALMEDEX_Explorer_Partitions
                         cLVItem_Child0.Text = GetColumnData(oData(0)).ToString
                     Else
                         cLVItem_Child0.SubItems.Clear()
+                        cLVItem_Child0.Text = GetColumnData(oData(0)).ToString
                     End If
                 Else
                     If Not IsNothing(cLVItem_Child0) Then cLVItem_Child0.SubItems.Add(GetColumnData(oData(0)).ToString)

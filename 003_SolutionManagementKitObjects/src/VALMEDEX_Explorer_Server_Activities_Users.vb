@@ -67,6 +67,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                     ' pslUsers only holds the users found by the last QueryUsers call. A user who
                     ' has since disconnected gets Nothing instead of a page.
                     If pslUsers.ContainsKey(FullPath(LevelID)) Then
+                        Me.pVALMEDEX_Explorer_ListViewGeneric_Server_Activities_Users_2.ObjectPropertyPage.Name = sPath
                         Return pVALMEDEX_Explorer_ListViewGeneric_Server_Activities_Users_2.ObjectPropertyPage
                     Else
                         Return Nothing
@@ -370,12 +371,13 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
         End If
         ADOMD_Reader.Close()
         ADOMD_Reader = Nothing
+        ADOMD_Cnn.Close()
         Return intReturn
     End Function
 
     ''' <summary>
     ''' The reader is returned still open on its cloned connection. The caller must read it and
-    ''' close it.
+    ''' close it, which also closes the cloned connection.
     ''' </summary>
     Private Function QuerySessionsReader(ByVal Username As String) As AdomdDataReader
         Dim ADOMD_Cnn As AdomdConnection
@@ -385,7 +387,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
         Dim oCommand As AdomdCommand = ADOMD_Cnn.CreateCommand
         oCommand.CommandText = Replace(c_QueryUserSessionData, "{0}", Replace(Username, "'", "''"))
         oCommand.CommandType = Data.CommandType.Text
-        ADOMD_Reader = oCommand.ExecuteReader
+        ADOMD_Reader = oCommand.ExecuteReader(Data.CommandBehavior.CloseConnection)
         Return ADOMD_Reader
     End Function
 
@@ -443,6 +445,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                                 Dim oTreeNodeSession As New VALMEDEX_Explorer_TreeNode(ADOMD_Reader_2("SESSION_CONNECTION_ID"), ADOMD_Reader_2("SESSION_CONNECTION_ID"), VALMEDEX_Explorer_Icons.User)
                                 oTreeNodeUser.ObjectTreeNode.Nodes.Add(oTreeNodeSession.ObjectTreeNode)
                             Loop
+                            ADOMD_Reader_2.Close()
                             oTreeNodeUser.ObjectTreeNode.Text = oTreeNodeUser.ObjectTreeNode.Text
                             pTreeNodeActivities.Nodes.Add(oTreeNodeUser.ObjectTreeNode)
                         Catch ex As Exception

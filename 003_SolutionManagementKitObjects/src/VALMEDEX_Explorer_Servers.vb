@@ -223,6 +223,11 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
                                 pTreeNodeServer.ObjectTreeNode.Nodes.Item("Activities").Nodes.Clear()
                                 icount += 1
                                 pTreeNodeServer.ObjectTreeNode.Nodes.Item("Activities").Nodes.Add(Me.pVALMEDEX_Explorer_Server_Activities_Users(LevelID, FullPath))
+                            Case "Databases"
+                                ' A database expanded again gets back what its collapse cleared.
+                                If pslDataBases.ContainsKey(FullPath(2)) = True Then
+                                    pslDataBases.Item(FullPath(2)).Expand(LevelID, FullPath)
+                                End If
                             Case Else
                         End Select
                     End If

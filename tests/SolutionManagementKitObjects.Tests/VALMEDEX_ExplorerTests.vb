@@ -102,6 +102,17 @@ Public Class VALMEDEX_ExplorerTests
     End Sub
 
     <Fact>
+    Public Sub ADatabaseExpandedAgainAfterACollapseListsItsDataSources()
+        AddServer("localhost")
+        Dim oSales As TreeNode = Open("localhost", "Databases", "Sales")
+        Open("localhost", "Databases", "Sales", "DataSource")
+
+        oSales.Collapse()
+        oSales.Expand()
+        Assert.Equal({"SalesDW", "Staging"}, Texts(Open("localhost", "Databases", "Sales", "DataSource")))
+    End Sub
+
+    <Fact>
     Public Sub SelectingANodeShowsItsPropertyPage()
         AddServer("localhost")
         Open("localhost", "Activities", "Users")
@@ -141,5 +152,23 @@ Public Class VALMEDEX_ExplorerTests
         Assert.Equal(9, oBob.Columns.Count)
         Assert.Equal({"Inventory", "Sales"}, Column(oBob, 5).OrderBy(Function(d) d))
         Assert.Contains("512", Column(oBob, 6))
+
+        Page(Open("localhost", "Activities", "Users", "CONTOSO\alice"))
+        Assert.Equal("localhost\Activities\Users\CONTOSO\alice", oSplit.Panel2.Controls.OfType(Of TabControl)().Single().TabPages(0).Text)
+    End Sub
+
+    <Fact>
+    Public Sub TheExplorersOwnQueriesLeaveNoSessionsOpen()
+        Dim sMe As String = Environment.UserDomainName & "\" & Environment.UserName
+        AddServer("localhost")
+        Dim oUsers As TreeNode = Open("localhost", "Activities", "Users")
+        Dim sCount As String = Page(Open("localhost", "Activities")).Items(sMe).SubItems(1).Text
+        Dim iNodes As Integer = oUsers.Nodes(sMe).Nodes.Count
+
+        Page(oUsers.Nodes(sMe))
+        oUsers.Collapse()
+        oUsers.Expand()
+        Assert.Equal(iNodes, oUsers.Nodes(sMe).Nodes.Count)
+        Assert.Equal(sCount, Page(Open("localhost", "Activities")).Items(sMe).SubItems(1).Text)
     End Sub
 End Class

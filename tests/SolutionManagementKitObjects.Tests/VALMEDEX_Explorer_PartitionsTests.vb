@@ -16,8 +16,9 @@ Public Class VALMEDEX_Explorer_PartitionsTests
         Assert.Equal({"Internet_Sales_2026", "Orders of 2026"}, oPage.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem)().Take(2).Select(Function(s) s.Text))
         Assert.Equal({"Processed", "60398", "3", "MBytes"}, oPage.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem)().Skip(5).Take(4).Select(Function(s) s.Text))
         Assert.Equal("SalesDW", oPage.Items(0).SubItems(13).Text)
-        ' A second read rewrites the one row.
+        ' A second read rewrites the one row, ID first.
         Assert.Single(oPartitions.SSAS_Partition_PropertyPage.Items)
+        Assert.Equal({"Internet_Sales_2026", "Orders of 2026"}, oPage.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem)().Take(2).Select(Function(s) s.Text))
     End Sub
 
     <Fact>
