@@ -226,7 +226,8 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
                             Case "Databases"
                                 ' A database expanded again gets back what its collapse cleared.
                                 If pslDataBases.ContainsKey(FullPath(2)) = True Then
-                                    pslDataBases.Item(FullPath(2)).Expand(LevelID, FullPath)
+                                    gSSAS_DataBase = pslDataBases.Item(FullPath(2))
+                                    gSSAS_DataBase.Expand(LevelID, FullPath)
                                 End If
                             Case Else
                         End Select
