@@ -289,8 +289,8 @@ namespace Microsoft.AnalysisServices
         public ModelCollection<DimensionAttribute> Attributes { get; } = new ModelCollection<DimensionAttribute>();
         public ModelCollection<DimensionPermission> DimensionPermissions { get; } = new ModelCollection<DimensionPermission>();
         public ModelCollection<Hierarchy> Hierarchies { get; } = new ModelCollection<Hierarchy>();
-        public ModelCollection<Dimension> Relationships { get; } = new ModelCollection<Dimension>();
-        public ModelCollection<Dimension> Translations { get; } = new ModelCollection<Dimension>();
+        public ModelCollection<Relationship> Relationships { get; } = new ModelCollection<Relationship>();
+        public ModelCollection<Translation> Translations { get; } = new ModelCollection<Translation>();
 
         internal override void Load(XElement e)
         {
@@ -308,6 +308,8 @@ namespace Microsoft.AnalysisServices
     public class DimensionPermission : NamedObject { }
 
     public class Hierarchy : NamedObject { }
+
+    public class Relationship : NamedObject { }
 
     public class MiningStructure : NamedObject { }
 

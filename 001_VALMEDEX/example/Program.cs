@@ -38,6 +38,8 @@ namespace VALMEDEX.Example
                     Print("Dimension " + dim.Name + " Atributes", dimension.DatabaseDimensionAttributes());
                     Print("Dimension " + dim.Name + " Hierarchies", dimension.DatabaseDimensionHierarchies());
                     Print("Dimension " + dim.Name + " Permissions", dimension.DatabaseDimensionPermissions());
+                    Print("Dimension " + dim.Name + " Relationships", dimension.DatabaseDimensionRelationships());
+                    Print("Dimension " + dim.Name + " Translations", dimension.DatabaseDimensionTranslations());
                 }
                 foreach (AMO_Key acc in amodb.Accounts().Values)
                 {

@@ -46,8 +46,8 @@ namespace VALMEDEX
         }
 
         /// <summary>
-        /// Returns null until SetAMODatabase has found a database. The callers below dereference
-        /// the result directly, so they rely on that having happened.
+        /// Returns null until SetAMODatabase has found a database. The AMO_Database_* wrappers
+        /// check for that before they look an object up in it.
         /// </summary>
         public Microsoft.AnalysisServices.Database amodatabase()
         {

@@ -44,7 +44,7 @@ namespace VALMEDEX
                 {
                     // Accounts are looked up by the same AccountID string that Accounts() uses as
                     // the ID.
-                    if (Datebase.amodatabase().Accounts.Contains(AccountID))
+                    if (Datebase.amodatabase() != null && Datebase.amodatabase().Accounts.Contains(AccountID))
                     {
                         amoaccount = Datebase.amodatabase().Accounts.Find(AccountID);
                     }

@@ -23,9 +23,9 @@ namespace VALMEDEX
             if (Datebase != null)
             {
                 AMO_Server DBServer = Datebase.AMOServer();
-                if (DBServer.Isconnected())
+                if (DBServer != null && DBServer.Isconnected())
                 {
-                    if (Datebase.amodatabase().Assemblies.Contains(AssemblyID))
+                    if (Datebase.amodatabase() != null && Datebase.amodatabase().Assemblies.Contains(AssemblyID))
                     {
                         amoassembly = Datebase.amodatabase().Assemblies.Find(AssemblyID);
                     }

@@ -21,7 +21,7 @@ namespace VALMEDEX
                 AMO_Server _Server = Datebase.AMOServer();
                 if (_Server != null && _Server.Isconnected())
                 {
-                    if (Datebase.amodatabase().Cubes.Contains(CubeID))
+                    if (Datebase.amodatabase() != null && Datebase.amodatabase().Cubes.Contains(CubeID))
                     {
                         amocube = Datebase.amodatabase().Cubes.Find(CubeID);
                     }

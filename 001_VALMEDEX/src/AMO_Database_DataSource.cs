@@ -31,7 +31,7 @@ namespace VALMEDEX
                 AMO_Server _Server = Datebase.AMOServer();
                 if (_Server != null && _Server.Isconnected())
                 {
-                    if (Datebase.amodatabase().DataSources.Contains(DataSourceID))
+                    if (Datebase.amodatabase() != null && Datebase.amodatabase().DataSources.Contains(DataSourceID))
                     {
                         amodatasource = Datebase.amodatabase().DataSources.Find(DataSourceID);
                     }

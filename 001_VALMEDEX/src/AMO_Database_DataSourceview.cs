@@ -30,7 +30,7 @@ namespace VALMEDEX
                 AMO_Server _Server = Datebase.AMOServer();
                 if (_Server != null && _Server.Isconnected())
                 {
-                    if (Datebase.amodatabase().DataSourceViews.Contains(DataSourceID))
+                    if (Datebase.amodatabase() != null && Datebase.amodatabase().DataSourceViews.Contains(DataSourceID))
                     {
                         amodatasourceview = Datebase.amodatabase().DataSourceViews.Find(DataSourceID);
                     }

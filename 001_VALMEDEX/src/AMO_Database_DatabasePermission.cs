@@ -33,7 +33,7 @@ namespace VALMEDEX
                 AMO_Server _Server = Datebase.AMOServer();
                 if (_Server != null && _Server.Isconnected())
                 {
-                    if (Datebase.amodatabase().DatabasePermissions.Contains(DataSourceID))
+                    if (Datebase.amodatabase() != null && Datebase.amodatabase().DatabasePermissions.Contains(DataSourceID))
                     {
                         amodatabasepermission = Datebase.amodatabase().DatabasePermissions.Find(DataSourceID);
                     }

@@ -29,11 +29,11 @@ namespace VALMEDEX
             if (Datebase != null)
             {
                 AMO_Server DBServer = Datebase.AMOServer();
-                if (DBServer.Isconnected())
+                if (DBServer != null && DBServer.Isconnected())
                 {
                     // Contains is checked first so that Find is only reached for an ID the
                     // collection is known to hold.
-                    if (Datebase.amodatabase().Dimensions.Contains(CubeID))
+                    if (Datebase.amodatabase() != null && Datebase.amodatabase().Dimensions.Contains(CubeID))
                     {
                         amodimension = Datebase.amodatabase().Dimensions.Find(CubeID);
                     }
@@ -184,12 +184,12 @@ namespace VALMEDEX
             {
                 SortedList<string, AMO_Key> mylist = new SortedList<string, AMO_Key>();
 
-                foreach (Dimension dim in amodimension.Relationships)
+                foreach (Relationship rel in amodimension.Relationships)
                 {
                     AMO_Key mykeyval = new AMO_Key();
-                    mykeyval.ID = dim.ID;
-                    mykeyval.Name = dim.Name;
-                    mylist.Add(amodimension.Name + "\\" + dim.ID, mykeyval);
+                    mykeyval.ID = rel.ID;
+                    mykeyval.Name = rel.Name;
+                    mylist.Add(amodimension.Name + "\\" + rel.ID, mykeyval);
                 }
                 return mylist;
             }
@@ -202,12 +202,12 @@ namespace VALMEDEX
             {
                 SortedList<string, AMO_Key> mylist = new SortedList<string, AMO_Key>();
 
-                foreach (Dimension dim in amodimension.Translations)
+                foreach (Translation trans in amodimension.Translations)
                 {
                     AMO_Key mykeyval = new AMO_Key();
-                    mykeyval.ID = dim.ID;
-                    mykeyval.Name = dim.Name;
-                    mylist.Add(amodimension.Name + "\\" + dim.ID, mykeyval);
+                    mykeyval.ID = trans.Language.ToString();
+                    mykeyval.Name = trans.Caption;
+                    mylist.Add(amodimension.Name + "\\" + trans.Language.ToString(), mykeyval);
                 }
                 return mylist;
             }

@@ -516,6 +516,8 @@ namespace VALMEDEX
                     adomddata = Getadomddata(command);
                     if (adomddata != null)
                     {
+                        try
+                        {
                         for (int i = 0; adomddata.Read(); i++)
                         {
                             AMO_Key mykeyval = new AMO_Key();
@@ -547,12 +549,15 @@ namespace VALMEDEX
                             {
                                 mykeyval.IsActive = false;
                             }
-                            // Keys are "server name\connection ID"; DISTINCT does not stop two
-                            // sessions on one connection from sharing a key, which would make Add
-                            // throw.
-                            mylist.Add(amoServer.Name + "\\" + mymemberval.SESSION_CONNECTION_ID, mykeyval);
+                            // Keys are "server name\connection ID\session ID", so two sessions on
+                            // one connection each keep their own row.
+                            mylist.Add(amoServer.Name + "\\" + mymemberval.SESSION_CONNECTION_ID + "\\" + mymemberval.SESSION_ID, mykeyval);
                         }
-                        adomddata.Close();
+                        }
+                        finally
+                        {
+                            adomddata.Close();
+                        }
 
                     }
                     return mylist;

@@ -43,6 +43,11 @@ namespace VALMEDEX.Tests
             Assert.Null(none.amodatabase());
             Assert.False(none.HasCubes());
             Assert.Null(none.Cubes());
+
+            // The wrappers leave their object unset instead of failing on the missing database.
+            AMO_Database_Dimension dimension = new AMO_Database_Dimension();
+            dimension.SetAMODatabaseCube(none, "Date");
+            Assert.False(dimension.HasAttributes());
         }
 
         [Fact]
@@ -53,6 +58,10 @@ namespace VALMEDEX.Tests
 
             Assert.True(account.HasAliases());
             Assert.Equal(new[] { @"Customer\Buyer", @"Customer\Client" }, account.Aliases().Keys);
+
+            // A database that was not found keeps the account found before.
+            account.SetAMODatabaseAccount(Database("Nowhere"), "Customer");
+            Assert.Equal("Customer", account.amodbaccount().AccountType);
         }
 
         [Fact]
@@ -80,7 +89,8 @@ namespace VALMEDEX.Tests
             Assert.Equal(new[] { @"Date\Month", @"Date\Year" }, dimension.DatabaseDimensionAttributes().Keys);
             Assert.Equal(new[] { "Calendar" }, dimension.DatabaseDimensionHierarchies().Values.Select(k => k.Name));
             Assert.Equal(new[] { "DimensionPermission" }, dimension.DatabaseDimensionPermissions().Values.Select(k => k.Name));
-            Assert.Equal(new[] { "Customer" }, dimension.DatabaseDimensionRelationships().Values.Select(k => k.Name));
+            Assert.Equal(new[] { "Date to Customer" }, dimension.DatabaseDimensionRelationships().Values.Select(k => k.Name));
+            Assert.Equal(new[] { @"Date\1031" }, dimension.DatabaseDimensionTranslations().Keys);
             Assert.Equal(new[] { "Datum" }, dimension.DatabaseDimensionTranslations().Values.Select(k => k.Name));
         }
 

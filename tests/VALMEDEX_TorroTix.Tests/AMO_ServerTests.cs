@@ -107,6 +107,11 @@ namespace VALMEDEX.Tests
             Assert.Equal(new[] { "Inventory", "Sales" }, bob.Select(s => s.SESSION_CURRENT_DATABASE).OrderBy(d => d));
             Assert.Contains(bob, s => s.SESSION_USED_MEMORY == 512 && s.SESSION_LAST_COMMAND == "SELECT [Measures].[Stock] ON 0 FROM [Inventory]");
             Assert.All(bob, s => Assert.Equal(0, s.SESSION_STATUS));
+
+            // Two sessions on one connection are two rows.
+            AMO_SessionData[] erin = server.Sessions(@"CONTOSO\erin").Values.Select(k => (AMO_SessionData)k.LevelObject).ToArray();
+            Assert.Equal(2, erin.Length);
+            Assert.Single(erin.Select(s => s.SESSION_CONNECTION_ID).Distinct());
         }
 
         [Fact]
