@@ -107,7 +107,11 @@ namespace Microsoft.AnalysisServices
         /// <summary>Re-reads the server's file.</summary>
         public XElement Load()
         {
-            return XDocument.Load(file).Root;
+            // Read as a stream: a named instance's file name holds a backslash, which a URI would turn into a folder.
+            using (FileStream stream = File.OpenRead(file))
+            {
+                return XDocument.Load(stream).Root;
+            }
         }
 
         public StandinSession Open(string connectionString)

@@ -338,7 +338,7 @@ namespace VALMEDEX
         }
 
         /// <summary>
-        /// Each database node carries an AMO_Database wrapper, set up by name, as its LevelObject;
+        /// Each database node carries an AMO_Database wrapper, set up by ID, as its LevelObject;
         /// keys are "server name\database ID".
         /// </summary>
         public SortedList<string, AMO_Key> DataBases()
@@ -352,7 +352,7 @@ namespace VALMEDEX
                     foreach (Database DB in amoServer.Databases)
                     {
                         AMO_Database AMODB = new AMO_Database();
-                        AMODB.SetAMODatabase(this, DB.Name);
+                        AMODB.SetAMODatabase(this, DB.ID);
                         AMO_Key mykeyval = new AMO_Key();
                         mykeyval.ID = DB.ID;
                         mykeyval.Name = DB.Name;
@@ -366,8 +366,8 @@ namespace VALMEDEX
         }
 
         /// <summary>
-        /// Each role node carries an AMO_Roles wrapper; note the wrapper is set up with the role
-        /// Name while SetAMORole looks up by ID, so it only resolves when the two match.
+        /// Each role node carries an AMO_Roles wrapper, set up with the role ID that SetAMORole
+        /// looks up.
         /// </summary>
         public SortedList<string, AMO_Key> Roles()
         {
@@ -380,7 +380,7 @@ namespace VALMEDEX
                     foreach (Role role in amoServer.Roles)
                     {
                         AMO_Roles AMORole = new AMO_Roles();
-                        AMORole.SetAMORole(this, role.Name);
+                        AMORole.SetAMORole(this, role.ID);
                         AMO_Key mykeyval = new AMO_Key();
                         mykeyval.ID = role.ID;
                         mykeyval.Name = role.Name;
@@ -394,8 +394,7 @@ namespace VALMEDEX
         }
 
         /// <summary>
-        /// Each trace node carries an AMO_Traces wrapper, set up with the trace Name and looked up
-        /// there as an ID.
+        /// Each trace node carries an AMO_Traces wrapper, set up with the trace ID.
         /// </summary>
         public SortedList<string, AMO_Key> Traces()
         {
@@ -409,7 +408,7 @@ namespace VALMEDEX
                     {
                         AMO_Key mykeyval = new AMO_Key();
                         AMO_Traces AMOTrace = new AMO_Traces();
-                        AMOTrace.SetAMOTrace(this, trac.Name);
+                        AMOTrace.SetAMOTrace(this, trac.ID);
                         mykeyval.ID = trac.ID;
                         mykeyval.Name = trac.Name;
                         mykeyval.LevelObject = AMOTrace;

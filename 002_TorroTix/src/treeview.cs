@@ -414,12 +414,24 @@ namespace TorroTix
             slist.Add(Key, lObject);
         }
         /// <summary>
-        /// StringSplitOptions.None keeps empty segments, so segment positions stay fixed. Any
-        /// backslash inside a name adds an extra segment and shifts the later indexes.
+        /// StringSplitOptions.None keeps empty segments, so segment positions stay fixed. The
+        /// server's name, which holds a backslash for a named instance, is kept whole as the first
+        /// segment; any backslash inside a name below it adds an extra segment and shifts the later
+        /// indexes.
         /// </summary>
         private string[] pathlist(string path)
         {
-            return path.Split(new string[] { treeView1.PathSeparator }, StringSplitOptions.None);
+            string server = string.Empty;
+            foreach (TreeNode sNode in treeView1.Nodes)
+            {
+                if ((path == sNode.Name || path.StartsWith(sNode.Name + treeView1.PathSeparator)) && sNode.Name.Length > server.Length)
+                {
+                    server = sNode.Name;
+                }
+            }
+            List<string> sList = new List<string>(path.Substring(server.Length).Split(new string[] { treeView1.PathSeparator }, StringSplitOptions.None));
+            sList[0] = server + sList[0];
+            return sList.ToArray();
         }
         /// <summary>
         /// To be used add next branch of treeview level 1 for general use
@@ -596,10 +608,9 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel3ASDataBase(TreeNode ben, string[] sList)
         {
-            // Looks up the key by FullPath, which is built from node Text, while it was stored
-            // under Name, which is built from IDs. The two agree only while each node's Text
-            // equals its ID.
-            AMO_Key amok = (AMO_Key)treelevel1[ben.FullPath];
+            // Looks up the key by Name, which is built from IDs as it was stored, since the
+            // database's Text may differ from its ID.
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
 
             // Ten fixed sub-folders with no key object, so none are greyed. Each is a leaf when
@@ -624,7 +635,7 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel3ASRoles(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Name];
             AMO_Roles amor = (AMO_Roles)amok.LevelObject;
             // A role without a stored role object gets no Members folder.
             if (amor != null)
@@ -659,7 +670,7 @@ namespace TorroTix
         private void AddTreeLevel3(TreeNode ben, string[] sList)
         {
             // Only objects registered at level 2 can be expanded further.
-            if (treelevel1.ContainsKey(ben.FullPath))
+            if (treelevel1.ContainsKey(ben.Name))
             {
                 if (sList[1] == AnalysisService)
                 {
@@ -785,7 +796,7 @@ namespace TorroTix
         private void AddTreeLevel4(TreeNode ben, string[] sList)
         {
             // The database or role object is keyed by the level-4 node's parent.
-            if (treelevel1.ContainsKey(ben.Parent.FullPath))
+            if (treelevel1.ContainsKey(ben.Parent.Name))
             {
                 if(sList[1]==AnalysisService)
                 {
@@ -803,7 +814,7 @@ namespace TorroTix
         {
             // The index below throws if the parent was never registered at level 2. The null check
             // only guards a missing database object.
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
@@ -822,7 +833,7 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel4ASCubes(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
@@ -841,7 +852,7 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel4ASDataSources(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null )
             {
@@ -860,7 +871,7 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel4ASDataSourceViews(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
@@ -879,7 +890,7 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel4ASAssemblies(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
@@ -898,7 +909,7 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel4ASMiningStructures(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
@@ -917,14 +928,14 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel4ASDatabaseRoles(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.Roles();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true, "Roles.ico");
+                    AddTreeLevel4AsGeneral(ben, n, sList, true, "Role.ico");
                 }
             }
         }
@@ -936,7 +947,7 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel4ASDatabasePermissions(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
@@ -955,7 +966,7 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel4ASAccounts(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
@@ -974,7 +985,7 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel4ASTranslations(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
@@ -993,7 +1004,7 @@ namespace TorroTix
         /// <param name="sList">path list</param>
         private void AddTreeLevel4ASRoleMembers(TreeNode ben, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.FullPath];
+            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
             AMO_Roles amor = (AMO_Roles)amok.LevelObject;
             if (amor != null)
             {
@@ -1664,9 +1675,9 @@ namespace TorroTix
         private void Treeviewproperties_level_3_AS_Assembly(TreeNode ben, string[] sList, Treeview_Properties tvp)
         {
             // One row for the selected assembly, raised only when its object is found.
-            if (treelevel1.ContainsKey(ben.FullPath))
+            if (treelevel1.ContainsKey(ben.Name))
             {
-                AMO_Key amok = (AMO_Key)treelevel1[ben.FullPath];
+                AMO_Key amok = (AMO_Key)treelevel1[ben.Name];
                 if (amok.LevelObject is Microsoft.AnalysisServices.Assembly)
                 {
                     Microsoft.AnalysisServices.Assembly a_a = (Microsoft.AnalysisServices.Assembly)amok.LevelObject;
@@ -1799,9 +1810,9 @@ namespace TorroTix
         {
             // The view is raised only when the trace object is found. Otherwise the previous view
             // stays current.
-            if (treelevel1.ContainsKey(ben.FullPath))
+            if (treelevel1.ContainsKey(ben.Name))
             {
-                AMO_Key amok = (AMO_Key)treelevel1[ben.FullPath];
+                AMO_Key amok = (AMO_Key)treelevel1[ben.Name];
                 if (amok.LevelObject is VALMEDEX.AMO_Traces)
                 {
                     VALMEDEX.AMO_Traces amot = (VALMEDEX.AMO_Traces)amok.LevelObject;

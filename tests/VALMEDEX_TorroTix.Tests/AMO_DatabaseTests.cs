@@ -32,7 +32,7 @@ namespace VALMEDEX.Tests
             Assert.Equal(new[] { "Customer Mining" }, sales.DatabaseMiningStructures().Values.Select(k => k.Name));
             Assert.Equal(new[] { "Readers" }, sales.Roles().Values.Select(k => k.Name));
             Assert.Equal(new[] { "Verkauf", "Ventes" }, sales.DatabaseTranslations().Values.Select(k => k.Name));
-            Assert.Equal(new[] { "StockFunctions" }, Database("Inventory").Assemblies().Values.Select(k => k.Name));
+            Assert.Equal(new[] { "StockFunctions" }, Database("Inventory_1").Assemblies().Values.Select(k => k.Name));
         }
 
         [Fact]

@@ -55,8 +55,9 @@ namespace VALMEDEX.Tests
             AMO_Server server = Connect();
 
             Assert.True(server.HasDataBases() && server.HasRoles() && server.HasTraces() && server.HasAssemblies());
-            Assert.Equal(new[] { @"localhost\Inventory", @"localhost\Sales" }, server.DataBases().Keys);
-            Assert.IsType<AMO_Database>(server.DataBases().Values[1].LevelObject);
+            Assert.Equal(new[] { @"localhost\Inventory_1", @"localhost\Sales" }, server.DataBases().Keys);
+            // Inventory's ID is not its name; its wrapper finds it by ID.
+            Assert.Equal("Inventory", ((AMO_Database)server.DataBases().Values[0].LevelObject).amodatabase().Name);
             Assert.Equal(new[] { "Administrators" }, server.Roles().Values.Select(k => k.Name));
             Assert.Equal(new[] { "FlightRecorder", "QueryAudit" }, server.Traces().Values.Select(k => k.Name));
             Assert.Equal(new[] { "ExcelFunctions", "SpatialHelpers" }, server.Assemblies().Values.Select(k => k.Name));

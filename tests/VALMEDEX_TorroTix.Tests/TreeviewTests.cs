@@ -107,6 +107,20 @@ namespace TorroTix.Tests
         }
 
         [Fact]
+        public void ANamedInstanceLoadsItsFolders()
+        {
+            string dir = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ssas");
+            System.IO.File.Copy(System.IO.Path.Combine(dir, "localhost.xml"), System.IO.Path.Combine(dir, @"localhost\TABULAR.xml"), true);
+            control.Addserver(@"localhost\TABULAR", "Analysis Service");
+
+            Node(@"localhost\TABULAR\Analysis Service").Expand();
+            TreeNode databases = Node(@"localhost\TABULAR\Analysis Service\Databases");
+            databases.Expand();
+
+            Assert.Equal(new[] { "Inventory", "Sales" }, Texts(databases));
+        }
+
+        [Fact]
         public void TheDatabasePermissionsFolderListsTheDatabasesPermissions()
         {
             control.Addserver("localhost", "Analysis Service");
@@ -130,10 +144,11 @@ namespace TorroTix.Tests
         {
             control.Addserver("localhost", "Analysis Service");
 
-            TreeNode inventory = Open(Root + @"\Databases\Inventory");
+            // Inventory's ID, in the node's Name, is not its name.
+            TreeNode inventory = Open(Root + @"\Databases\Inventory_1");
 
-            Assert.Empty(inventory.Nodes[Root + @"\Databases\Inventory\Cubes"].Nodes);
-            Assert.Equal(new[] { "Dummy" }, Texts(inventory.Nodes[Root + @"\Databases\Inventory\Dimensions"]));
+            Assert.Empty(inventory.Nodes[Root + @"\Databases\Inventory_1\Cubes"].Nodes);
+            Assert.Equal(new[] { "Dummy" }, Texts(inventory.Nodes[Root + @"\Databases\Inventory_1\Dimensions"]));
         }
 
         [Fact]
