@@ -133,6 +133,12 @@ namespace Microsoft.AnalysisServices
             Refresh();
         }
 
+        /// <summary>Ends the session.</summary>
+        public void Disconnect()
+        {
+            if (session != null) host.Close(session);
+        }
+
         public void Execute(string command)
         {
             if (!Connected) throw new AmoException("The connection is not open.");

@@ -273,7 +273,7 @@ Public  Class VALMEDEX_Explorer
     End Sub
 
     Private Sub pListview_DoubleClick(sender As Object, e As EventArgs) Handles pListview.DoubleClick
-        Debug.WriteLine(pListview.Name & "\" & pListview.SelectedItems(0).Text)
+        If pListview.SelectedItems.Count > 0 Then Debug.WriteLine(pListview.Name & "\" & pListview.SelectedItems(0).Text)
     End Sub
 
 #End Region
@@ -284,15 +284,15 @@ Public  Class VALMEDEX_Explorer
             Case "AddServer"
                 Dim lservername As String = Nothing
                 ' InputBox returns an empty string, not Nothing, when cancelled. So this loop ends
-                ' after one pass, and a cancelled prompt still passes an empty name to AddServer.
+                ' after one pass, and a cancelled prompt adds no server.
                 Do Until Not IsNothing(lservername)
                     lservername = InputBox("ServerName", "Add MS SSAS Server", Environment.MachineName)
                     Try
-                        AddServer(lservername)
+                        If lservername.Length > 0 Then AddServer(lservername)
                     Catch ex As Exception
-                        ' A failure from AddServer is only written to debug output, and it ends
-                        ' the prompt.
+                        ' A failure from AddServer is shown to the user, and it ends the prompt.
                         Debug.WriteLine(ex.Message)
+                        MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Add MS SSAS Server")
                         Exit Do
                     End Try
 

@@ -343,6 +343,7 @@ Public Class VALMEDEX_Explorer_DataBases
             ' Connection string parts are split on ";" and then on "=".
             Dim fullPathInstances() As String = Split(oSSAS_DataSource.ConnectionString, ";")
             Dim fullPathInstance() As String
+            Dim sConnectionParts() As String = {"", "", ""}
 
             oListViewItem.Name = oSSAS_DataSource.ID
             oListViewItem.Text = oSSAS_DataSource.Name
@@ -356,18 +357,19 @@ Public Class VALMEDEX_Explorer_DataBases
 
                 fullPathInstance = Split(fullPathInstance2, "=")
 
-                ' Keys are compared exactly, including case and spaces. Each match adds one cell
-                ' in the order the keys occur in the string.
-                Select Case fullPathInstance(0)
+                ' Keys are compared exactly, including case, once the spaces around them are
+                ' trimmed. Each match fills the cell of its own column, whatever the key order.
+                Select Case Trim(fullPathInstance(0))
                     Case "Provider"
-                        oListViewItem.SubItems.Add(fullPathInstance(1))
+                        sConnectionParts(0) = fullPathInstance(1)
                     Case "Data Source"
-                        oListViewItem.SubItems.Add(fullPathInstance(1))
+                        sConnectionParts(1) = fullPathInstance(1)
                     Case "Initial Catalog"
-                        oListViewItem.SubItems.Add(fullPathInstance(1))
+                        sConnectionParts(2) = fullPathInstance(1)
                 End Select
 
             Next
+            oListViewItem.SubItems.AddRange(sConnectionParts)
 
             ' The full connection string is always the final cell of the row.
             oListViewItem.SubItems.Add(oSSAS_DataSource.ConnectionString)

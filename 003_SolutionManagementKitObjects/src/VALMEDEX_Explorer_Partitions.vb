@@ -153,8 +153,9 @@ Public Class VALMEDEX_Explorer_Partitions
         End With
     End Sub
     ''' <summary>
-    ''' Maps a two-digit column code to display text, and an unlisted code returns Nothing. Codes 08
-    ''' and 09 both come from the same EstimatedSize, so the value and unit always match.
+    ''' Maps a two-digit column code to display text; an unlisted code or an unset value gives an
+    ''' empty string. Codes 08 and 09 both come from the same EstimatedSize, so the value and unit
+    ''' always match.
     ''' </summary>
     Private Function GetColumnData(ByVal ID As String) As Object
         Dim oData As String = Nothing
@@ -196,7 +197,7 @@ Public Class VALMEDEX_Explorer_Partitions
             Case "18" 'ProcessingPriority
                 oData = SSAS_Partition.ProcessingPriority.ToString
         End Select
-        Return oData
+        Return If(oData, String.Empty)
     End Function
 
     ''' <summary>
@@ -235,6 +236,6 @@ Public Class VALMEDEX_Explorer_Partitions
         Return If(x.SSAS_Partition_Path = y.SSAS_Partition_Path, True, False)
     End Function
     Public Overloads Function GetHashCode(obj As VALMEDEX_Explorer_Partitions) As Integer Implements IEqualityComparer(Of VALMEDEX_Explorer_Partitions).GetHashCode
-        Return obj.GetHashCode
+        Return obj.SSAS_Partition_Path.GetHashCode
     End Function
 End Class

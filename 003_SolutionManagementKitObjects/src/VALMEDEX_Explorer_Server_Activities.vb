@@ -79,9 +79,13 @@ Public Class VALMEDEX_Explorer_Server_Activities
             Next
         Catch ex As Exception
             ' **************** General Catch ***********
+            ' The connections opened before the failure are closed, and the failure is passed on.
+            For Each oConnection As AdomdConnection In pADOMD_Connection
+                If Not IsNothing(oConnection) Then oConnection.Close()
+            Next
             pADOMD_Connection = Nothing
             pslOwnConnections = Nothing
-
+            Throw
         End Try
 
         ' ****************** Build TreeNodes for Sessions ******************

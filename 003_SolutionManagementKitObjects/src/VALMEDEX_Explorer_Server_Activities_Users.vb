@@ -120,9 +120,9 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                 UserActivityRecord.SessionLastCPUTime = oReader.Item("SESSION_LAST_COMMAND_CPU_TIME_MS")
                 UserActivityRecord.SessionMemory = oReader.Item("SESSION_USED_MEMORY")
                 UserActivityRecord.SessionStatus = oReader.Item("SESSION_STATUS")
-                ' Rows are keyed by SESSION_CONNECTION_ID, so each connection ID may appear only
-                ' once for a user. A repeated ID makes Add throw and stops the fill.
-                pslUsersActivityData.Add(oReader.Item("SESSION_CONNECTION_ID"), UserActivityRecord)
+                ' Rows are keyed by SESSION_ID, so two sessions on one connection do not make Add
+                ' throw.
+                pslUsersActivityData.Add(oReader.Item("SESSION_ID"), UserActivityRecord)
             Loop
             oReader.Close()
             oReader = Nothing
@@ -216,8 +216,8 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                 End With
             Case 3
                 With pVALMEDEX_Explorer_ListViewGeneric_Server_Activities_Users_2.ObjectPropertyPage
-                    ' Session rows are keyed by connection ID, the same key used in
-                    ' pslUsersActivityData.
+                    ' Session rows are keyed by connection ID, so sessions that share a connection
+                    ' share one row, which shows the last of them.
                     If .Items.ContainsKey(oVALMEDEX_Explorer_UserActivityData.SessionId) Then
                         oListViewItem = .Items(oVALMEDEX_Explorer_UserActivityData.SessionId)
                         oListViewItem.UseItemStyleForSubItems = True
@@ -231,6 +231,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                                 oListViewItem.Text = GetColumnData(LevelID, oVALMEDEX_Explorer_UserActivityData.SessionId, sColumnID(0), oVALMEDEX_Explorer_UserActivityData).ToString
                             Else
                                 oListViewItem.SubItems.Clear()
+                                oListViewItem.Text = GetColumnData(LevelID, oVALMEDEX_Explorer_UserActivityData.SessionId, sColumnID(0), oVALMEDEX_Explorer_UserActivityData).ToString
                             End If
                         Else
                             If IsNothing(oListViewItem) = False Then
@@ -450,6 +451,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                             pTreeNodeActivities.Nodes.Add(oTreeNodeUser.ObjectTreeNode)
                         Catch ex As Exception
                             Debug.WriteLine(ex.Message)
+                            If Not IsNothing(ADOMD_Reader_2) Then ADOMD_Reader_2.Close()
                         End Try
                     End If
                 Next

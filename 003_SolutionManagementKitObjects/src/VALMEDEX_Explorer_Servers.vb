@@ -44,8 +44,13 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
         End Get
         Set(ByVal value As TreeNode)
             ' Only the Name, Text and ImageIndex of value are passed on. A new wrapper node is
-            ' created from them.
+            ' created from them, and the folders move to it from the node it replaces.
+            Dim oFolders As New ArrayList(pTreeNodeServer.ObjectTreeNode.Nodes)
             pTreeNodeServer = New VALMEDEX_Explorer_TreeNode(value.Name, value.Text, value.ImageIndex)
+            For Each oFolder As TreeNode In oFolders
+                oFolder.Remove()
+                pTreeNodeServer.ObjectTreeNode.Nodes.Add(oFolder)
+            Next
 
         End Set
     End Property
@@ -62,7 +67,7 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
             ' A failed connect is raised again as a Visual Basic error, so the constructor does
             ' not complete. The "(Not Connected)" branch below runs only when Connect returns
             ' without connecting.
-            Err.Raise(9999, Me, ex.Message)
+            Err.Raise(9999, Me.ToString, ex.Message)
         End Try
         pSSAS_Server_PropertyPage_Columns = My.Settings.VALMEDEX_Server_PropertyPage_Columns
         If SSAS_Server.Connected Then
@@ -661,6 +666,7 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                If SSAS_Server.Connected Then SSAS_Server.Disconnect()
             End If
         End If
         Me.disposedValue = True

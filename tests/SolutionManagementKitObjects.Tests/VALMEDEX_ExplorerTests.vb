@@ -7,7 +7,8 @@ Public Class VALMEDEX_ExplorerTests
     Private ReadOnly oTree As TreeView = oSplit.Panel1.Controls.OfType(Of TreeView)().Single()
 
     ''' <summary>
-    ''' Adds a server with the control's own menu item "Add Server", typing the name into the InputBox.
+    ''' Adds a server with the control's own menu item "Add Server", typing the name into the InputBox
+    ''' and closing the message box that reports a failure.
     ''' </summary>
     Private Sub AddServer(ByVal ServerName As String)
         Dim oTimer As New Timer With {.Interval = 50}
@@ -15,9 +16,8 @@ Public Class VALMEDEX_ExplorerTests
                                     For Each oForm As Form In New ArrayList(Application.OpenForms)
                                         Dim oText As TextBox = oForm.Controls.OfType(Of TextBox)().FirstOrDefault()
                                         Dim oOK As Button = oForm.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text = "OK")
-                                        If oText IsNot Nothing AndAlso oOK IsNot Nothing Then
-                                            oTimer.Stop()
-                                            oText.Text = ServerName
+                                        If oOK IsNot Nothing Then
+                                            If oText IsNot Nothing Then oText.Text = ServerName
                                             oOK.PerformClick()
                                         End If
                                     Next
@@ -26,6 +26,7 @@ Public Class VALMEDEX_ExplorerTests
         ' A click on the menu item, as the menu reports it.
         Dim oMenu As ContextMenuStrip = oTree.ContextMenuStrip
         GetType(ToolStrip).GetMethod("OnItemClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(oMenu, {New ToolStripItemClickedEventArgs(oMenu.Items("AddServer"))})
+        oTimer.Stop()
     End Sub
 
     ''' <summary>
@@ -64,6 +65,13 @@ Public Class VALMEDEX_ExplorerTests
 
         Assert.Equal({"localhost"}, oTree.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
         Assert.Equal({"Databases", "Assemblies", "Traces", "Activities"}, Texts(oTree.Nodes(0)))
+
+        ' A node assigned to a server gets its folders, and expanding the server fills them.
+        Using oServer As New VALMEDEX_Explorer_Servers(1, "Data Source=localhost")
+            oServer.SSAS_Server_Node = New TreeNode("localhost")
+            oServer.Expand(0, {"localhost"})
+            Assert.Equal({"Sales", "Inventory"}, Texts(oServer.SSAS_Server_Node.Nodes("Databases")))
+        End Using
     End Sub
 
     <Fact>
@@ -74,6 +82,9 @@ Public Class VALMEDEX_ExplorerTests
         AddServer("localhost")
         AddServer("localhost")
         Assert.Single(oTree.Nodes)
+
+        ' The older activities class reports the failure itself.
+        Assert.Throws(Of AdomdClient.AdomdException)(Function() New VALMEDEX_Explorer_Server_Activities("Data Source=nosuchserver"))
     End Sub
 
     <Fact>
@@ -118,6 +129,8 @@ Public Class VALMEDEX_ExplorerTests
         Open("localhost", "Activities", "Users")
 
         Dim oServer As ListView = Page(oTree.Nodes(0))
+        ' A double-click with no row selected does nothing.
+        GetType(Control).GetMethod("OnDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(oServer, {EventArgs.Empty})
         Assert.Equal({"Server", "Session ID", "Product Name", "Server Version", "Server Edition", "DataBases", "Assemblies", "Traces", "CreatedTimestamp", "LastSchemaUpdate", "Minutes Up"}, oServer.Columns.Cast(Of ColumnHeader)().Select(Function(c) c.Text))
         Assert.Equal({"localhost", oTree.Nodes(0).Name, "Analysis Services stand-in", "13.0.5026.0", "Developer", "2", "2", "2"}, oServer.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem)().Take(8).Select(Function(s) s.Text))
 
@@ -152,6 +165,8 @@ Public Class VALMEDEX_ExplorerTests
         Assert.Equal(9, oBob.Columns.Count)
         Assert.Equal({"Inventory", "Sales"}, Column(oBob, 5).OrderBy(Function(d) d))
         Assert.Contains("512", Column(oBob, 6))
+        ' Two sessions on one connection.
+        Assert.NotNull(Page(Open("localhost", "Activities", "Users", "CONTOSO\erin")))
 
         Page(Open("localhost", "Activities", "Users", "CONTOSO\alice"))
         Assert.Equal("localhost\Activities\Users\CONTOSO\alice", oSplit.Panel2.Controls.OfType(Of TabControl)().Single().TabPages(0).Text)

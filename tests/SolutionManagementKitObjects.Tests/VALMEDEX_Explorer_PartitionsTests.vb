@@ -19,6 +19,10 @@ Public Class VALMEDEX_Explorer_PartitionsTests
         ' A second read rewrites the one row, ID first.
         Assert.Single(oPartitions.SSAS_Partition_PropertyPage.Items)
         Assert.Equal({"Internet_Sales_2026", "Orders of 2026"}, oPage.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem)().Take(2).Select(Function(s) s.Text))
+
+        ' A partition with no description, storage location or prefix shows those cells empty.
+        Dim oBare As New VALMEDEX_Explorer_Partitions(oPartitions.SSAS_Partition.Parent.Partitions.Find("Internet_Sales_2025"))
+        Assert.Equal({"Internet_Sales_2025", ""}, oBare.SSAS_Partition_PropertyPage.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem)().Take(2).Select(Function(s) s.Text))
     End Sub
 
     <Fact>
@@ -28,6 +32,13 @@ Public Class VALMEDEX_Explorer_PartitionsTests
         Assert.Equal({"Internet_Sales_2026", "Internet Sales 2026"}, {oNode.Name, oNode.Text})
         Assert.Equal(16, oNode.ImageIndex)
         Assert.Same(oNode, oPartitions.SSAS_Partition_TreeNode)
+    End Sub
+
+    <Fact>
+    Public Sub TwoWrappersOfOnePartitionAreOneInASet()
+        Dim oSame As New VALMEDEX_Explorer_Partitions(oPartitions.SSAS_Partition)
+
+        Assert.Single(New HashSet(Of VALMEDEX_Explorer_Partitions)({oPartitions, oSame}, oPartitions))
     End Sub
 
     <Fact>
