@@ -107,7 +107,8 @@ namespace Microsoft.AnalysisServices
         /// <summary>Re-reads the server's file.</summary>
         public XElement Load()
         {
-            // Read as a stream: a named instance's file name holds a backslash, which a URI would turn into a folder.
+            // Read as a stream: a named instance's file name holds a backslash, which a URI would
+            // turn into a folder.
             using (FileStream stream = File.OpenRead(file))
             {
                 return XDocument.Load(stream).Root;

@@ -517,41 +517,41 @@ namespace VALMEDEX
                     {
                         try
                         {
-                        for (int i = 0; adomddata.Read(); i++)
-                        {
-                            AMO_Key mykeyval = new AMO_Key();
-                            AMO_SessionData mymemberval = new AMO_SessionData();
-                            mymemberval.SESSION_CONNECTION_ID = adomddata.GetValue(0).ToString();
-                            // Status, used memory and the two times are cast directly, so these
-                            // columns must come back as int and DateTime.
-                            mymemberval.SESSION_STATUS = (int)adomddata.GetValue(1);
-                            if (adomddata.GetValue(2) != null)
-                                mymemberval.SESSION_CURRENT_DATABASE = adomddata.GetValue(2).ToString();
-                            mymemberval.SESSION_USED_MEMORY = (int)adomddata.GetValue(3);
-                            mymemberval.SESSION_START_TIME = (DateTime)adomddata.GetValue(4);
-                            mymemberval.SESSION_LAST_COMMAND_START_TIME = (DateTime)adomddata.GetValue(5);
-                            mymemberval.SESSION_LAST_COMMAND = adomddata.GetValue(6).ToString();
-                            mymemberval.SESSION_ID = adomddata.GetValue(7).ToString();
-                            mymemberval.SESSION_USER_NAME = adomddata.GetValue(8).ToString();
-                            mymemberval.SESSION_SPID = adomddata.GetValue(9).ToString();
-                            mymemberval.Query = command;
-                            mykeyval.ID = mymemberval.SESSION_CONNECTION_ID;
-                            mykeyval.Name = mymemberval.SESSION_CONNECTION_ID;
-                            mykeyval.LevelObject = mymemberval;
-                            // Status 1 marks the session active; every other value, including
-                            // those unset, shows it as inactive.
-                            if (mymemberval.SESSION_STATUS == 1)
+                            for (int i = 0; adomddata.Read(); i++)
                             {
-                                mykeyval.IsActive = true;
+                                AMO_Key mykeyval = new AMO_Key();
+                                AMO_SessionData mymemberval = new AMO_SessionData();
+                                mymemberval.SESSION_CONNECTION_ID = adomddata.GetValue(0).ToString();
+                                // Status, used memory and the two times are cast directly, so these
+                                // columns must come back as int and DateTime.
+                                mymemberval.SESSION_STATUS = (int)adomddata.GetValue(1);
+                                if (adomddata.GetValue(2) != null)
+                                    mymemberval.SESSION_CURRENT_DATABASE = adomddata.GetValue(2).ToString();
+                                mymemberval.SESSION_USED_MEMORY = (int)adomddata.GetValue(3);
+                                mymemberval.SESSION_START_TIME = (DateTime)adomddata.GetValue(4);
+                                mymemberval.SESSION_LAST_COMMAND_START_TIME = (DateTime)adomddata.GetValue(5);
+                                mymemberval.SESSION_LAST_COMMAND = adomddata.GetValue(6).ToString();
+                                mymemberval.SESSION_ID = adomddata.GetValue(7).ToString();
+                                mymemberval.SESSION_USER_NAME = adomddata.GetValue(8).ToString();
+                                mymemberval.SESSION_SPID = adomddata.GetValue(9).ToString();
+                                mymemberval.Query = command;
+                                mykeyval.ID = mymemberval.SESSION_CONNECTION_ID;
+                                mykeyval.Name = mymemberval.SESSION_CONNECTION_ID;
+                                mykeyval.LevelObject = mymemberval;
+                                // Status 1 marks the session active; every other value, including
+                                // those unset, shows it as inactive.
+                                if (mymemberval.SESSION_STATUS == 1)
+                                {
+                                    mykeyval.IsActive = true;
+                                }
+                                else
+                                {
+                                    mykeyval.IsActive = false;
+                                }
+                                // Keys are "server name\connection ID\session ID", so two sessions on
+                                // one connection each keep their own row.
+                                mylist.Add(amoServer.Name + "\\" + mymemberval.SESSION_CONNECTION_ID + "\\" + mymemberval.SESSION_ID, mykeyval);
                             }
-                            else
-                            {
-                                mykeyval.IsActive = false;
-                            }
-                            // Keys are "server name\connection ID\session ID", so two sessions on
-                            // one connection each keep their own row.
-                            mylist.Add(amoServer.Name + "\\" + mymemberval.SESSION_CONNECTION_ID + "\\" + mymemberval.SESSION_ID, mykeyval);
-                        }
                         }
                         finally
                         {
