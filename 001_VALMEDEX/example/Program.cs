@@ -34,7 +34,7 @@ namespace VALMEDEX.Example
                 foreach (AMO_Key dim in amodb.DatabaseDimensions().Values)
                 {
                     AMO_Database_Dimension dimension = new AMO_Database_Dimension();
-                    dimension.SetAMODatabaseCube(amodb, dim.ID);
+                    dimension.SetAMODatabaseDimension(amodb, dim.ID);
                     Print("Dimension " + dim.Name + " Atributes", dimension.DatabaseDimensionAttributes());
                     Print("Dimension " + dim.Name + " Hierarchies", dimension.DatabaseDimensionHierarchies());
                     Print("Dimension " + dim.Name + " Permissions", dimension.DatabaseDimensionPermissions());
@@ -52,7 +52,7 @@ namespace VALMEDEX.Example
                 {
                     AMO_Database_DataSource datasource = new AMO_Database_DataSource();
                     datasource.SetAMODatabaseDataSource(amodb, ds.ID);
-                    Print("DataSource " + ds.Name + " Permissions", datasource.DataSources());
+                    Print("DataSource " + ds.Name + " Permissions", datasource.DataSourcePermissions());
                     break;
                 }
             }

@@ -34,19 +34,19 @@ namespace VALMEDEX
         /// The database is stored even when the server is down or AccountID is not found. In those
         /// cases the account keeps its previous value.
         /// </summary>
-        public void SetAMODatabaseAccount(AMO_Database Datebase, string AccountID)
+        public void SetAMODatabaseAccount(AMO_Database Database, string AccountID)
         {
-            if (Datebase != null)
+            if (Database != null)
             {
-                lDatabase = Datebase;
-                AMO_Server _Server = Datebase.AMOServer();
+                lDatabase = Database;
+                AMO_Server _Server = Database.AMOServer();
                 if (_Server != null && _Server.Isconnected())
                 {
                     // Accounts are looked up by the same AccountID string that Accounts() uses as
                     // the ID.
-                    if (Datebase.amodatabase() != null && Datebase.amodatabase().Accounts.Contains(AccountID))
+                    if (Database.amodatabase() != null && Database.amodatabase().Accounts.Contains(AccountID))
                     {
-                        amoaccount = Datebase.amodatabase().Accounts.Find(AccountID);
+                        amoaccount = Database.amodatabase().Accounts.Find(AccountID);
                     }
                 }
             }

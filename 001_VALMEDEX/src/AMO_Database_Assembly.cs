@@ -18,16 +18,16 @@ namespace VALMEDEX
 
         #region AMO_Database_Assembly functions
 
-        public void SetAMODatabaseAssembly(AMO_Database Datebase, string AssemblyID)
+        public void SetAMODatabaseAssembly(AMO_Database Database, string AssemblyID)
         {
-            if (Datebase != null)
+            if (Database != null)
             {
-                AMO_Server DBServer = Datebase.AMOServer();
+                AMO_Server DBServer = Database.AMOServer();
                 if (DBServer != null && DBServer.Isconnected())
                 {
-                    if (Datebase.amodatabase() != null && Datebase.amodatabase().Assemblies.Contains(AssemblyID))
+                    if (Database.amodatabase() != null && Database.amodatabase().Assemblies.Contains(AssemblyID))
                     {
-                        amoassembly = Datebase.amodatabase().Assemblies.Find(AssemblyID);
+                        amoassembly = Database.amodatabase().Assemblies.Find(AssemblyID);
                     }
                 }
             }

@@ -14,16 +14,16 @@ namespace VALMEDEX
         /// The cube is set only while the database's server is connected and the ID exists.
         /// Otherwise any earlier cube stays in place.
         /// </summary>
-        public void SetAMODatabaseCube(AMO_Database Datebase, string CubeID)
+        public void SetAMODatabaseCube(AMO_Database Database, string CubeID)
         {
-            if (Datebase != null)
+            if (Database != null)
             {
-                AMO_Server _Server = Datebase.AMOServer();
+                AMO_Server _Server = Database.AMOServer();
                 if (_Server != null && _Server.Isconnected())
                 {
-                    if (Datebase.amodatabase() != null && Datebase.amodatabase().Cubes.Contains(CubeID))
+                    if (Database.amodatabase() != null && Database.amodatabase().Cubes.Contains(CubeID))
                     {
-                        amocube = Datebase.amodatabase().Cubes.Find(CubeID);
+                        amocube = Database.amodatabase().Cubes.Find(CubeID);
                     }
                 }
             }

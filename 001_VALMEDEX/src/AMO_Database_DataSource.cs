@@ -11,7 +11,7 @@ namespace VALMEDEX
     {
         private Microsoft.AnalysisServices.DataSource amodatasource = null;
 
-        public Microsoft.AnalysisServices.DataSource adodbdatasource()
+        public Microsoft.AnalysisServices.DataSource amodbdatasource()
         {
             if (amodatasource != null)
             {
@@ -24,16 +24,16 @@ namespace VALMEDEX
         /// Works only on a connected server and an existing ID. Otherwise an earlier data source,
         /// or null, is kept.
         /// </summary>
-        public void SetAMODatabaseDataSource(AMO_Database Datebase, string DataSourceID)
+        public void SetAMODatabaseDataSource(AMO_Database Database, string DataSourceID)
         {
-            if (Datebase != null)
+            if (Database != null)
             {
-                AMO_Server _Server = Datebase.AMOServer();
+                AMO_Server _Server = Database.AMOServer();
                 if (_Server != null && _Server.Isconnected())
                 {
-                    if (Datebase.amodatabase() != null && Datebase.amodatabase().DataSources.Contains(DataSourceID))
+                    if (Database.amodatabase() != null && Database.amodatabase().DataSources.Contains(DataSourceID))
                     {
-                        amodatasource = Datebase.amodatabase().DataSources.Find(DataSourceID);
+                        amodatasource = Database.amodatabase().DataSources.Find(DataSourceID);
                     }
                 }
             }
@@ -57,10 +57,10 @@ namespace VALMEDEX
         }
 
         /// <summary>
-        /// Despite its name, this lists DataSourcePermissions of the selected data source. It
-        /// returns null when no data source is set.
+        /// Lists the DataSourcePermissions of the selected data source. It returns null when no
+        /// data source is set.
         /// </summary>
-        public SortedList<string, AMO_Key> DataSources()
+        public SortedList<string, AMO_Key> DataSourcePermissions()
         {
             if (amodatasource != null)
             {

@@ -10,7 +10,7 @@ namespace VALMEDEX
     {
         private Microsoft.AnalysisServices.DataSourceView amodatasourceview = null;
 
-        public Microsoft.AnalysisServices.DataSourceView adodbdatasourceview()
+        public Microsoft.AnalysisServices.DataSourceView amodbdatasourceview()
         {
             if (amodatasourceview != null)
             {
@@ -23,16 +23,16 @@ namespace VALMEDEX
         /// The ID is matched against DataSourceViews. Nothing changes unless the server is
         /// connected and the view exists.
         /// </summary>
-        public void SetAMODatabaseDataSourceView(AMO_Database Datebase, string DataSourceID)
+        public void SetAMODatabaseDataSourceView(AMO_Database Database, string DataSourceViewID)
         {
-            if (Datebase != null)
+            if (Database != null)
             {
-                AMO_Server _Server = Datebase.AMOServer();
+                AMO_Server _Server = Database.AMOServer();
                 if (_Server != null && _Server.Isconnected())
                 {
-                    if (Datebase.amodatabase() != null && Datebase.amodatabase().DataSourceViews.Contains(DataSourceID))
+                    if (Database.amodatabase() != null && Database.amodatabase().DataSourceViews.Contains(DataSourceViewID))
                     {
-                        amodatasourceview = Datebase.amodatabase().DataSourceViews.Find(DataSourceID);
+                        amodatasourceview = Database.amodatabase().DataSourceViews.Find(DataSourceViewID);
                     }
                 }
             }

@@ -11,9 +11,9 @@ namespace VALMEDEX
         private Microsoft.AnalysisServices.DatabasePermission amodatabasepermission = null;
 
         /// <summary>
-        /// Returns null until SetAMODataSourcePermission has found a permission.
+        /// Returns null until SetAMODatabasePermission has found a permission.
         /// </summary>
-        public Microsoft.AnalysisServices.DatabasePermission adodbdatasourceview()
+        public Microsoft.AnalysisServices.DatabasePermission amodbdatabasepermission()
         {
             if (amodatabasepermission != null)
             {
@@ -23,19 +23,19 @@ namespace VALMEDEX
         }
 
         /// <summary>
-        /// The ID is matched against DatabasePermissions, despite the parameter's name. The field
-        /// changes only on a connected server with a matching ID.
+        /// The ID is matched against DatabasePermissions. The field changes only on a connected
+        /// server with a matching ID.
         /// </summary>
-        public void SetAMODataSourcePermission(AMO_Database Datebase, string DataSourceID)
+        public void SetAMODatabasePermission(AMO_Database Database, string DatabasePermissionID)
         {
-            if (Datebase != null)
+            if (Database != null)
             {
-                AMO_Server _Server = Datebase.AMOServer();
+                AMO_Server _Server = Database.AMOServer();
                 if (_Server != null && _Server.Isconnected())
                 {
-                    if (Datebase.amodatabase() != null && Datebase.amodatabase().DatabasePermissions.Contains(DataSourceID))
+                    if (Database.amodatabase() != null && Database.amodatabase().DatabasePermissions.Contains(DatabasePermissionID))
                     {
-                        amodatabasepermission = Datebase.amodatabase().DatabasePermissions.Find(DataSourceID);
+                        amodatabasepermission = Database.amodatabase().DatabasePermissions.Find(DatabasePermissionID);
                     }
                 }
             }

@@ -9,7 +9,7 @@ namespace VALMEDEX
     #region AMO_Database_Dimension
     /// <summary>
     /// Wraps one dimension of a database so a tree view can ask what it holds; every query returns
-    /// false or null until SetAMODatabaseCube has found the dimension.
+    /// false or null until SetAMODatabaseDimension has found the dimension.
     /// </summary>
     public class AMO_Database_Dimension
     {
@@ -24,18 +24,18 @@ namespace VALMEDEX
         /// Looks the dimension up by ID in the given database; if the database is null, its server
         /// is disconnected or the ID is absent, the wrapped dimension keeps its previous value.
         /// </summary>
-        public void SetAMODatabaseCube(AMO_Database Datebase, string CubeID)
+        public void SetAMODatabaseDimension(AMO_Database Database, string DimensionID)
         {
-            if (Datebase != null)
+            if (Database != null)
             {
-                AMO_Server DBServer = Datebase.AMOServer();
+                AMO_Server DBServer = Database.AMOServer();
                 if (DBServer != null && DBServer.Isconnected())
                 {
                     // Contains is checked first so that Find is only reached for an ID the
                     // collection is known to hold.
-                    if (Datebase.amodatabase() != null && Datebase.amodatabase().Dimensions.Contains(CubeID))
+                    if (Database.amodatabase() != null && Database.amodatabase().Dimensions.Contains(DimensionID))
                     {
-                        amodimension = Datebase.amodatabase().Dimensions.Find(CubeID);
+                        amodimension = Database.amodatabase().Dimensions.Find(DimensionID);
                     }
                 }
             }
@@ -122,12 +122,12 @@ namespace VALMEDEX
                 // Each key is the dimension name, a backslash, then the attribute ID, e.g.
                 // "Date\Year"; a repeated key would make Add throw, so IDs are expected to be
                 // unique within the dimension.
-                foreach (DimensionAttribute dim in amodimension.Attributes)
+                foreach (DimensionAttribute attr in amodimension.Attributes)
                 {
                     AMO_Key mykeyval = new AMO_Key();
-                    mykeyval.ID = dim.ID;
-                    mykeyval.Name = dim.Name;
-                    mylist.Add(amodimension.Name + "\\" + dim.ID, mykeyval);
+                    mykeyval.ID = attr.ID;
+                    mykeyval.Name = attr.Name;
+                    mylist.Add(amodimension.Name + "\\" + attr.ID, mykeyval);
                 }
                 return mylist;
             }
@@ -144,12 +144,12 @@ namespace VALMEDEX
             {
                 SortedList<string, AMO_Key> mylist = new SortedList<string, AMO_Key>();
 
-                foreach (DimensionPermission dim in amodimension.DimensionPermissions)
+                foreach (DimensionPermission perm in amodimension.DimensionPermissions)
                 {
                     AMO_Key mykeyval = new AMO_Key();
-                    mykeyval.ID = dim.ID;
-                    mykeyval.Name = dim.Name;
-                    mylist.Add(amodimension.Name + "\\" + dim.ID, mykeyval);
+                    mykeyval.ID = perm.ID;
+                    mykeyval.Name = perm.Name;
+                    mylist.Add(amodimension.Name + "\\" + perm.ID, mykeyval);
                 }
                 return mylist;
             }
@@ -166,12 +166,12 @@ namespace VALMEDEX
             {
                 SortedList<string, AMO_Key> mylist = new SortedList<string, AMO_Key>();
 
-                foreach (Hierarchy dim in amodimension.Hierarchies)
+                foreach (Hierarchy hier in amodimension.Hierarchies)
                 {
                     AMO_Key mykeyval = new AMO_Key();
-                    mykeyval.ID = dim.ID;
-                    mykeyval.Name = dim.Name;
-                    mylist.Add(amodimension.Name + "\\" + dim.ID, mykeyval);
+                    mykeyval.ID = hier.ID;
+                    mykeyval.Name = hier.Name;
+                    mylist.Add(amodimension.Name + "\\" + hier.ID, mykeyval);
                 }
                 return mylist;
             }

@@ -293,9 +293,8 @@ namespace VALMEDEX
         /// </summary>
         public int SessionCount()
         {
-            AdomdDataReader adomddata = null;
             int System_Sessions = 0;
-            adomddata = Getadomddata(DMV_Select + " " + DMV_SESSION_ID + " " + DMV_From + " " + DMV_SessionTable + " " + DMV_Where + " " + DMV_SESSION_ID + "<>'" + adomdcon.SessionID + "' " + DMV_And + " " + DMV_SESSION_ID + "<>'" + amoServer.SessionID + "'");
+            AdomdDataReader adomddata = Getadomddata(DMV_Select + " " + DMV_SESSION_ID + " " + DMV_From + " " + DMV_SessionTable + " " + DMV_Where + " " + DMV_SESSION_ID + "<>'" + adomdcon.SessionID + "' " + DMV_And + " " + DMV_SESSION_ID + "<>'" + amoServer.SessionID + "'");
             if (adomddata != null)
             {
                 // A positive RecordsAffected is taken as the count; a negative one means the
@@ -457,8 +456,7 @@ namespace VALMEDEX
                 if (amoServer.Connected == true)
                 {
                     SortedList<string, AMO_Key> mylist = new SortedList<string, AMO_Key>();
-                    AdomdDataReader adomddata = null;
-                    adomddata = Getadomddata(DMV_Select + " " + DMV_SESSION_USER_NAME + " " + DMV_From + " " + DMV_SessionTable + " " + DMV_Where + " " + DMV_SESSION_ID + "<>'" + adomdcon.SessionID + "' " + DMV_And + " " + DMV_SESSION_ID + "<>'" + amoServer.SessionID + "'");
+                    AdomdDataReader adomddata = Getadomddata(DMV_Select + " " + DMV_SESSION_USER_NAME + " " + DMV_From + " " + DMV_SessionTable + " " + DMV_Where + " " + DMV_SESSION_ID + "<>'" + adomdcon.SessionID + "' " + DMV_And + " " + DMV_SESSION_ID + "<>'" + amoServer.SessionID + "'");
                     if (adomddata != null)
                     {
 
@@ -491,13 +489,11 @@ namespace VALMEDEX
                 if (amoServer.Connected == true)
                 {
                     SortedList<string, AMO_Key> mylist = new SortedList<string, AMO_Key>();
-                    AdomdDataReader adomddata = null;
-                    string command = string.Empty;
                     // Column order in this SELECT fixes the GetValue indexes 0 to 9 read below;
                     // adding or moving a column means renumbering them. Single quotes in the user
                     // name are doubled, e.g. O'Neil becomes O''Neil, and a null name matches the
                     // empty string.
-                    command = DMV_Select + " " + DMV_Distinct + " "
+                    string command = DMV_Select + " " + DMV_Distinct + " "
                     + DMV_SESSION_CONNECTION_ID + ", "
                     + DMV_SESSION_STATUS + ", "
                     + DMV_SESSION_CURRENT_DATABASE + ", "
@@ -512,7 +508,7 @@ namespace VALMEDEX
                     + DMV_Where + " " + DMV_SESSION_ID + "<>'" + adomdcon.SessionID + "' "
                     + DMV_And + " " + DMV_SESSION_ID + "<>'" + amoServer.SessionID + "' "
                     + DMV_And + " " + DMV_SESSION_USER_NAME + " = '" + (username ?? string.Empty).Replace("'", "''") + "'";
-                    adomddata = Getadomddata(command);
+                    AdomdDataReader adomddata = Getadomddata(command);
                     if (adomddata != null)
                     {
                         try
@@ -520,27 +516,27 @@ namespace VALMEDEX
                             for (int i = 0; adomddata.Read(); i++)
                             {
                                 AMO_Key mykeyval = new AMO_Key();
-                                AMO_SessionData mymemberval = new AMO_SessionData();
-                                mymemberval.SESSION_CONNECTION_ID = adomddata.GetValue(0).ToString();
+                                AMO_SessionData mysessionval = new AMO_SessionData();
+                                mysessionval.SESSION_CONNECTION_ID = adomddata.GetValue(0).ToString();
                                 // Status, used memory and the two times are cast directly, so these
                                 // columns must come back as int and DateTime.
-                                mymemberval.SESSION_STATUS = (int)adomddata.GetValue(1);
+                                mysessionval.SESSION_STATUS = (int)adomddata.GetValue(1);
                                 if (adomddata.GetValue(2) != null)
-                                    mymemberval.SESSION_CURRENT_DATABASE = adomddata.GetValue(2).ToString();
-                                mymemberval.SESSION_USED_MEMORY = (int)adomddata.GetValue(3);
-                                mymemberval.SESSION_START_TIME = (DateTime)adomddata.GetValue(4);
-                                mymemberval.SESSION_LAST_COMMAND_START_TIME = (DateTime)adomddata.GetValue(5);
-                                mymemberval.SESSION_LAST_COMMAND = adomddata.GetValue(6).ToString();
-                                mymemberval.SESSION_ID = adomddata.GetValue(7).ToString();
-                                mymemberval.SESSION_USER_NAME = adomddata.GetValue(8).ToString();
-                                mymemberval.SESSION_SPID = adomddata.GetValue(9).ToString();
-                                mymemberval.Query = command;
-                                mykeyval.ID = mymemberval.SESSION_CONNECTION_ID;
-                                mykeyval.Name = mymemberval.SESSION_CONNECTION_ID;
-                                mykeyval.LevelObject = mymemberval;
+                                    mysessionval.SESSION_CURRENT_DATABASE = adomddata.GetValue(2).ToString();
+                                mysessionval.SESSION_USED_MEMORY = (int)adomddata.GetValue(3);
+                                mysessionval.SESSION_START_TIME = (DateTime)adomddata.GetValue(4);
+                                mysessionval.SESSION_LAST_COMMAND_START_TIME = (DateTime)adomddata.GetValue(5);
+                                mysessionval.SESSION_LAST_COMMAND = adomddata.GetValue(6).ToString();
+                                mysessionval.SESSION_ID = adomddata.GetValue(7).ToString();
+                                mysessionval.SESSION_USER_NAME = adomddata.GetValue(8).ToString();
+                                mysessionval.SESSION_SPID = adomddata.GetValue(9).ToString();
+                                mysessionval.Query = command;
+                                mykeyval.ID = mysessionval.SESSION_CONNECTION_ID;
+                                mykeyval.Name = mysessionval.SESSION_CONNECTION_ID;
+                                mykeyval.LevelObject = mysessionval;
                                 // Status 1 marks the session active; every other value, including
                                 // those unset, shows it as inactive.
-                                if (mymemberval.SESSION_STATUS == 1)
+                                if (mysessionval.SESSION_STATUS == 1)
                                 {
                                     mykeyval.IsActive = true;
                                 }
@@ -550,7 +546,7 @@ namespace VALMEDEX
                                 }
                                 // Keys are "server name\connection ID\session ID", so two sessions on
                                 // one connection each keep their own row.
-                                mylist.Add(amoServer.Name + "\\" + mymemberval.SESSION_CONNECTION_ID + "\\" + mymemberval.SESSION_ID, mykeyval);
+                                mylist.Add(amoServer.Name + "\\" + mysessionval.SESSION_CONNECTION_ID + "\\" + mysessionval.SESSION_ID, mykeyval);
                             }
                         }
                         finally

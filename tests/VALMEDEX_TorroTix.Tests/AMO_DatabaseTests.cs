@@ -46,7 +46,7 @@ namespace VALMEDEX.Tests
 
             // The wrappers leave their object unset instead of failing on the missing database.
             AMO_Database_Dimension dimension = new AMO_Database_Dimension();
-            dimension.SetAMODatabaseCube(none, "Date");
+            dimension.SetAMODatabaseDimension(none, "Date");
             Assert.False(dimension.HasAttributes());
         }
 
@@ -72,18 +72,18 @@ namespace VALMEDEX.Tests
             datasource.SetAMODatabaseDataSource(sales, "SalesDW");
 
             Assert.True(datasource.HasDataSourcePermissions());
-            Assert.Equal(new[] { @"Sales DW\DataSourcePermission" }, datasource.DataSources().Keys);
+            Assert.Equal(new[] { @"Sales DW\DataSourcePermission" }, datasource.DataSourcePermissions().Keys);
 
             // An unknown ID keeps the data source found before.
             datasource.SetAMODatabaseDataSource(sales, "Nowhere");
-            Assert.Equal("SalesDW", datasource.adodbdatasource().ID);
+            Assert.Equal("SalesDW", datasource.amodbdatasource().ID);
         }
 
         [Fact]
         public void ADimensionListsWhatItHolds()
         {
             AMO_Database_Dimension dimension = new AMO_Database_Dimension();
-            dimension.SetAMODatabaseCube(Database("Sales"), "Date");
+            dimension.SetAMODatabaseDimension(Database("Sales"), "Date");
 
             Assert.True(dimension.HasAttributes() && dimension.HasHierarchies() && dimension.HasDimensionPermissions() && dimension.HasRelationships() && dimension.HasTranslations());
             Assert.Equal(new[] { @"Date\Month", @"Date\Year" }, dimension.DatabaseDimensionAttributes().Keys);
@@ -102,10 +102,10 @@ namespace VALMEDEX.Tests
             AMO_Database_DatabasePermission permission = new AMO_Database_DatabasePermission();
 
             view.SetAMODatabaseDataSourceView(sales, "SalesDW View");
-            permission.SetAMODataSourcePermission(sales, "DatabasePermission");
+            permission.SetAMODatabasePermission(sales, "DatabasePermission");
 
-            Assert.Equal("Sales DW View", view.adodbdatasourceview().Name);
-            Assert.Equal("DatabasePermission", permission.adodbdatasourceview().Name);
+            Assert.Equal("Sales DW View", view.amodbdatasourceview().Name);
+            Assert.Equal("DatabasePermission", permission.amodbdatabasepermission().Name);
         }
     }
 }
