@@ -436,27 +436,27 @@ namespace TorroTix
         /// <summary>
         /// To be used add next branch of treeview level 1 for general use
         /// </summary>
-        /// <param name="ben">This is the parent node</param>
+        /// <param name="node">This is the parent node</param>
         /// <param name="amok">AMO_Key that was created when it was expanded </param>
         /// <param name="sList">path list</param>
         /// <param name="Lowestlevel">Determines if the next level of the node exists in the tree or not.</param>
-        private void AddTreeLevel1AsGeneral(TreeNode ben, AMO_Key amok, string[] sList, bool Lowestlevel = false, string imagekey = @"Folder.ico")
+        private void AddTreeLevel1AsGeneral(TreeNode node, AMO_Key amok, string[] sList, bool Lowestlevel = false, string imagekey = @"Folder.ico")
         {
             // Adds a level-2 folder without storing its key object.
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + amok.ID, amok.Name, Lowestlevel,amok, imagekey);
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + amok.ID, amok.Name, Lowestlevel,amok, imagekey);
 
         }
         /// <summary>
         /// To be used when server connection is AS : for Addtreelevel2
         /// Level allocation as per : SSMS
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel1ASCon(TreeNode ben, string[] sList)
+        private void AddTreeLevel1ASCon(TreeNode node, string[] sList)
         {
-            // ben.Name is the "Server\Type" key. The cast assumes the entry is a server
+            // node.Name is the "Server\Type" key. The cast assumes the entry is a server
             // connection, which AddTreeLevel1 checks beforehand.
-            amocon=(VALMEDEX.AMO_Server)treelevel0[ben.Name];
+            amocon=(VALMEDEX.AMO_Server)treelevel0[node.Name];
             // One key object is reused for all five folders. This works only because the calls
             // below read ID and Name and keep no reference to it.
             AMO_Key amok = new AMO_Key();
@@ -464,35 +464,35 @@ namespace TorroTix
             amok.Name = DataBases;
             // A folder is marked lowest, and so gets no expand glyph, when the server reports none
             // of that object.
-            AddTreeLevel1AsGeneral(ben, amok,sList,!(amocon.HasDataBases()));
+            AddTreeLevel1AsGeneral(node, amok,sList,!(amocon.HasDataBases()));
             amok.ID = Assemblies;
             amok.Name = Assemblies;
-            AddTreeLevel1AsGeneral(ben,amok, sList, !(amocon.HasAssemblies()));
+            AddTreeLevel1AsGeneral(node,amok, sList, !(amocon.HasAssemblies()));
             amok.ID = Traces;
             amok.Name = Traces;
-            AddTreeLevel1AsGeneral(ben, amok, sList, !(amocon.HasTraces()),"performance.ico");
+            AddTreeLevel1AsGeneral(node, amok, sList, !(amocon.HasTraces()),"performance.ico");
             amok.ID = Roles;
             amok.Name = Roles;
-            AddTreeLevel1AsGeneral(ben, amok, sList, !(amocon.HasRoles()),"Role.ico");
+            AddTreeLevel1AsGeneral(node, amok, sList, !(amocon.HasRoles()),"Role.ico");
             amok.ID = Sessions;
             amok.Name = Sessions;
-            AddTreeLevel1AsGeneral(ben, amok, sList, !(amocon.HasSessions()),"Activity.ico");
+            AddTreeLevel1AsGeneral(node, amok, sList, !(amocon.HasSessions()),"Activity.ico");
         }
 
         /// <summary>
         /// To be used to determine tree server type and calls type specific next branch
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel1(TreeNode ben, string[] sList)
+        private void AddTreeLevel1(TreeNode node, string[] sList)
         {
             // Nodes whose key is not in treelevel0 get no children.
-            if (treelevel0.ContainsKey(ben.Name))
+            if (treelevel0.ContainsKey(node.Name))
             {
-                if(treelevel0[ben.Name] is VALMEDEX.AMO_Server)
+                if(treelevel0[node.Name] is VALMEDEX.AMO_Server)
                 {
                     //sList[1] is the Connection type - AS looks at the Server that called it.
-                    AddTreeLevel1ASCon(ben,sList);
+                    AddTreeLevel1ASCon(node,sList);
                 }
             }
         }
@@ -500,29 +500,29 @@ namespace TorroTix
         /// <summary>
         /// To be used add next branch of treeview for level 2 : general use
         /// </summary>
-        /// <param name="ben">This is the parent node</param>
+        /// <param name="node">This is the parent node</param>
         /// <param name="amok">AMO_Key that was created when it was expanded </param>
         /// <param name="sList">path list</param>
         /// <param name="Lowestlevel">Determines if the next level of the node exists in the tree or not.</param>
         /// <param name="imagekey">imagekey for next level</param>
-        private void AddTreeLevel2AsGeneral(TreeNode ben, AMO_Key amok, string[] sList, bool Lowestlevel = false, string imagekey = @"Folder.ico")
+        private void AddTreeLevel2AsGeneral(TreeNode node, AMO_Key amok, string[] sList, bool Lowestlevel = false, string imagekey = @"Folder.ico")
         {
             // Adds a level-3 object node and records its key object under the same Name. Level-3
             // selection and expansion look the object up by that Name.
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + amok.ID, amok.Name, Lowestlevel, amok, imagekey);
-            AddTreeLevelData(treelevel1, ben.Name + this.treeView1.PathSeparator + amok.ID, amok); 
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + amok.ID, amok.Name, Lowestlevel, amok, imagekey);
+            AddTreeLevelData(treelevel1, node.Name + this.treeView1.PathSeparator + amok.ID, amok); 
         }
 
         /// <summary>
         /// To be used as server type AS : for Addtreelevel2
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel2AsServer(TreeNode ben, string[] sList)
+        private void AddTreeLevel2AsServer(TreeNode node, string[] sList)
         {
             // The parent of a level-2 folder is the level-1 node, whose Name is the treelevel0
             // key.
-            amocon = (VALMEDEX.AMO_Server)treelevel0[ben.Parent.Name];
+            amocon = (VALMEDEX.AMO_Server)treelevel0[node.Parent.Name];
             // sList[2] is the folder Text. Each branch fetches a fresh list from the server on
             // every call.
             if(sList[2] == DataBases)
@@ -530,7 +530,7 @@ namespace TorroTix
                 System.Collections.Generic.SortedList<string, AMO_Key> amoD=amocon.DataBases();
                 foreach(AMO_Key n in amoD.Values)
                 {
-                    AddTreeLevel2AsGeneral(ben,n,sList,false,"ASDatabase.ico");
+                    AddTreeLevel2AsGeneral(node,n,sList,false,"ASDatabase.ico");
                 }
             }
             else if (sList[2] == Roles)
@@ -538,7 +538,7 @@ namespace TorroTix
                 System.Collections.Generic.SortedList<string, AMO_Key> amoD = amocon.Roles();
                 foreach (AMO_Key n in amoD.Values)
                 {
-                    AddTreeLevel2AsGeneral(ben, n, sList, false, "users.ico");
+                    AddTreeLevel2AsGeneral(node, n, sList, false, "users.ico");
                 }
             }
             else if (sList[2] == Traces)
@@ -547,7 +547,7 @@ namespace TorroTix
                 foreach (AMO_Key n in amoD.Values)
                 {
                     // Traces and assemblies are leaves at level 3, so they get no dummy.
-                    AddTreeLevel2AsGeneral(ben, n, sList, true, "Trace.ico");
+                    AddTreeLevel2AsGeneral(node, n, sList, true, "Trace.ico");
                 }
             }
             else if (sList[2] == Assemblies)
@@ -555,7 +555,7 @@ namespace TorroTix
                 System.Collections.Generic.SortedList<string, AMO_Key> amoD = amocon.Assemblies();
                 foreach (AMO_Key n in amoD.Values)
                 {
-                    AddTreeLevel2AsGeneral(ben, n, sList, true, "Assembly.ico");
+                    AddTreeLevel2AsGeneral(node, n, sList, true, "Assembly.ico");
                 }
             }
             else if (sList[2] == Sessions)
@@ -565,7 +565,7 @@ namespace TorroTix
                 System.Collections.Generic.SortedList<string, AMO_Key> amoD = amocon.Users();
                 foreach (AMO_Key n in amoD.Values)
                 {
-                    AddTreeLevel2AsGeneral(ben, n, sList, false, "user.ico");
+                    AddTreeLevel2AsGeneral(node, n, sList, false, "user.ico");
                 }
             }
         }
@@ -573,16 +573,16 @@ namespace TorroTix
         /// <summary>
         /// To be used to determine tree server type and calls type specific next branch
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel2(TreeNode ben, string[] sList)
+        private void AddTreeLevel2(TreeNode node, string[] sList)
         {
             // The parent Name must be a registered connection. Otherwise nothing is loaded.
-            if (treelevel0.ContainsKey(ben.Parent.Name))
+            if (treelevel0.ContainsKey(node.Parent.Name))
             {
-                if (treelevel0[ben.Parent.Name] is VALMEDEX.AMO_Server)
+                if (treelevel0[node.Parent.Name] is VALMEDEX.AMO_Server)
                 {
-                    AddTreeLevel2AsServer(ben, sList);
+                    AddTreeLevel2AsServer(node, sList);
                 }
             }
         }
@@ -590,66 +590,66 @@ namespace TorroTix
         /// <summary>
         /// To be used add next branch of treeview level 3 for general use
         /// </summary>
-        /// <param name="ben">This is the parent node</param>
+        /// <param name="node">This is the parent node</param>
         /// <param name="amok">AMO_Key that was created when it was expanded </param>
         /// <param name="sList">path list</param>
         /// <param name="Lowestlevel">Determines if the next level of the node exists in the tree or not.</param>
         /// <param name="imagekey">imagekey for next level</param>
-        private void AddTreeLevel3AsGeneral(TreeNode ben, AMO_Key amok, string[] sList, bool Lowestlevel = false, string imagekey = @"Folder.ico")
+        private void AddTreeLevel3AsGeneral(TreeNode node, AMO_Key amok, string[] sList, bool Lowestlevel = false, string imagekey = @"Folder.ico")
         {
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + amok.ID, amok.Name, Lowestlevel,amok,imagekey);
-            AddTreeLevelData(treelevel2, ben.Name + this.treeView1.PathSeparator + amok.ID, amok);
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + amok.ID, amok.Name, Lowestlevel,amok,imagekey);
+            AddTreeLevelData(treelevel2, node.Name + this.treeView1.PathSeparator + amok.ID, amok);
         }
 
         /// <summary>
         /// To be used as server type AS for level 3 connections to database
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel3ASDataBase(TreeNode ben, string[] sList)
+        private void AddTreeLevel3ASDataBase(TreeNode node, string[] sList)
         {
             // Looks up the key by Name, which is built from IDs as it was stored, since the
             // database's Text may differ from its ID.
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
 
             // Ten fixed sub-folders with no key object, so none are greyed. Each is a leaf when
             // the database has none of that kind.
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + Accounts, Accounts, !amod.HasAccounts());
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + Assemblies, Assemblies, !amod.HasAssemblies());
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + Cubes, Cubes, !amod.HasCubes());
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + Roles, Roles, !amod.HasRoles(),null,@"Role.ico");
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + DatabasePermissions, DatabasePermissions, !amod.HasDatabasePermissions());
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + DataSources, DataSources, !amod.HasDataSources());
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + DataSourceViews, DataSourceViews, !amod.HasDataSourceViews());
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + Dimensions, Dimensions, !amod.HasDimensions());
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + MiningStructures, MiningStructures, !amod.HasMiningStructures());
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + Translations, Translations, !amod.HasTranslations());
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + Accounts, Accounts, !amod.HasAccounts());
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + Assemblies, Assemblies, !amod.HasAssemblies());
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + Cubes, Cubes, !amod.HasCubes());
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + Roles, Roles, !amod.HasRoles(),null,@"Role.ico");
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + DatabasePermissions, DatabasePermissions, !amod.HasDatabasePermissions());
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + DataSources, DataSources, !amod.HasDataSources());
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + DataSourceViews, DataSourceViews, !amod.HasDataSourceViews());
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + Dimensions, Dimensions, !amod.HasDimensions());
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + MiningStructures, MiningStructures, !amod.HasMiningStructures());
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + Translations, Translations, !amod.HasTranslations());
 
         }
 
         /// <summary>
         /// To be used as server type AS for level 3 connections to roles
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel3ASRoles(TreeNode ben, string[] sList)
+        private void AddTreeLevel3ASRoles(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Name];
             AMO_Roles amor = (AMO_Roles)amok.LevelObject;
             // A role without a stored role object gets no Members folder.
             if (amor != null)
             {
-                AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + Members, Members, !amor.HasMembers());
+                AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + Members, Members, !amor.HasMembers());
             }
         }
 
         /// <summary>
         /// To be used as server type AS for level 3 connections to sessions
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel3ASSessions(TreeNode ben, string[] sList)
+        private void AddTreeLevel3ASSessions(TreeNode node, string[] sList)
         {
             // sList[3] is the user segment. It is passed with "/" replaced by "\", because a "\"
             // inside the segment would be split as the path separator. The sessions come from the
@@ -658,33 +658,33 @@ namespace TorroTix
             System.Collections.Generic.SortedList<string, AMO_Key> amoD = amocon.Sessions(sList[3].Replace("/", @"\"));
             foreach(AMO_Key n in amoD.Values)
             {
-                AddTreeLevel3AsGeneral(ben, n, sList,true,"Session.ico");
+                AddTreeLevel3AsGeneral(node, n, sList,true,"Session.ico");
             }
         }
 
         /// <summary>
         /// To be used to determine tree server type and calls type specific next branch
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel3(TreeNode ben, string[] sList)
+        private void AddTreeLevel3(TreeNode node, string[] sList)
         {
             // Only objects registered at level 2 can be expanded further.
-            if (treelevel1.ContainsKey(ben.Name))
+            if (treelevel1.ContainsKey(node.Name))
             {
                 if (sList[1] == AnalysisService)
                 {
                     if (sList[2] == DataBases)
                     {
-                        AddTreeLevel3ASDataBase(ben, sList);
+                        AddTreeLevel3ASDataBase(node, sList);
                     }
                     else if (sList[2] == Roles)
                     {
-                        AddTreeLevel3ASRoles(ben, sList);
+                        AddTreeLevel3ASRoles(node, sList);
                     }
                     else if (sList[2] == Sessions)
                     {
-                        AddTreeLevel3ASSessions(ben, sList);
+                        AddTreeLevel3ASSessions(node, sList);
                     }
                 }
             }
@@ -693,97 +693,97 @@ namespace TorroTix
         /// <summary>
         /// To be used add next branch of treeview level 4 for general use
         /// </summary>
-        /// <param name="ben">This is the parent node</param>
+        /// <param name="node">This is the parent node</param>
         /// <param name="amok">AMO_Key that was created when it was expanded </param>
         /// <param name="sList">path list</param>
         /// <param name="Lowestlevel">Determines if the next level of the node exists in the tree or not.</param>
         /// <param name="imagekey">imagekey for next level</param>
-        private void AddTreeLevel4AsGeneral(TreeNode ben, AMO_Key amok, string[] sList, bool Lowestlevel = false, string imagekey = @"Folder.ico")
+        private void AddTreeLevel4AsGeneral(TreeNode node, AMO_Key amok, string[] sList, bool Lowestlevel = false, string imagekey = @"Folder.ico")
         {
             // Level-5 items go into treelevel2, the same map that holds sessions, keyed by their
             // full Name.
-            AddTreeLevel(sList[1], ben, ben.Name + this.treeView1.PathSeparator + amok.ID, amok.Name, Lowestlevel, amok, imagekey);
-            AddTreeLevelData(treelevel2, ben.Name + this.treeView1.PathSeparator + amok.ID, amok);
+            AddTreeLevel(sList[1], node, node.Name + this.treeView1.PathSeparator + amok.ID, amok.Name, Lowestlevel, amok, imagekey);
+            AddTreeLevelData(treelevel2, node.Name + this.treeView1.PathSeparator + amok.ID, amok);
         }
 
         /// <summary>
         /// To be used as server type AS : for Addtreelevel4
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4AS(TreeNode ben, string[] sList)
+        private void AddTreeLevel4AS(TreeNode node, string[] sList)
         {
             // Only database and role objects have level-5 content.
             if (sList[2] == DataBases)
             {
-                AddTreeLevel4ASDataBases(ben,sList);
+                AddTreeLevel4ASDataBases(node,sList);
             }
             else if (sList[2] == Roles)
             {
-                AddTreeLevel4ASRoles(ben, sList);
+                AddTreeLevel4ASRoles(node, sList);
             }
         }
 
         /// <summary>
         /// To be used as server type AS : level 4 for database
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASDataBases(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASDataBases(TreeNode node, string[] sList)
         {
             // sList[4] is the sub-folder Text, compared with the same constants that named it.
             if(sList[4] == Dimensions)
             {
-                AddTreeLevel4ASDimensions(ben,sList);
+                AddTreeLevel4ASDimensions(node,sList);
             }
             else if (sList[4] == Cubes)
             {
-                AddTreeLevel4ASCubes(ben, sList);
+                AddTreeLevel4ASCubes(node, sList);
             }
             else if (sList[4] == DataSources)
             {
-                AddTreeLevel4ASDataSources(ben, sList);
+                AddTreeLevel4ASDataSources(node, sList);
             }
             else if (sList[4] == DataSourceViews)
             {
-                AddTreeLevel4ASDataSourceViews(ben, sList);
+                AddTreeLevel4ASDataSourceViews(node, sList);
             }
             else if (sList[4] == Assemblies)
             {
-                AddTreeLevel4ASAssemblies(ben, sList);
+                AddTreeLevel4ASAssemblies(node, sList);
             }
             else if (sList[4] == MiningStructures)
             {
-                AddTreeLevel4ASMiningStructures(ben, sList);
+                AddTreeLevel4ASMiningStructures(node, sList);
             }
             else if (sList[4] == Roles)
             {
-                AddTreeLevel4ASDatabaseRoles(ben, sList);
+                AddTreeLevel4ASDatabaseRoles(node, sList);
             }
             else if (sList[4] == Accounts)
             {
-                AddTreeLevel4ASAccounts(ben, sList);
+                AddTreeLevel4ASAccounts(node, sList);
             }
             else if (sList[4] == Translations)
             {
-                AddTreeLevel4ASTranslations(ben, sList);
+                AddTreeLevel4ASTranslations(node, sList);
             }
             else if (sList[4] == DatabasePermissions)
             {
-                AddTreeLevel4ASDatabasePermissions(ben, sList);
+                AddTreeLevel4ASDatabasePermissions(node, sList);
             }
         }
 
         /// <summary>
         /// To be used as server type AS : level 4 for roles
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASRoles(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASRoles(TreeNode node, string[] sList)
         {
             if(sList[4] == Members)
             {
-                AddTreeLevel4ASRoleMembers(ben,sList);
+                AddTreeLevel4ASRoleMembers(node,sList);
             }
         }
 
@@ -791,16 +791,16 @@ namespace TorroTix
         /// <summary>
         /// To be used to determine tree server type and calls type specific next branch
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4(TreeNode ben, string[] sList)
+        private void AddTreeLevel4(TreeNode node, string[] sList)
         {
             // The database or role object is keyed by the level-4 node's parent.
-            if (treelevel1.ContainsKey(ben.Parent.Name))
+            if (treelevel1.ContainsKey(node.Parent.Name))
             {
                 if(sList[1]==AnalysisService)
                 {
-                    AddTreeLevel4AS(ben,sList);
+                    AddTreeLevel4AS(node,sList);
                 }
             }
         }
@@ -808,20 +808,20 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS : level 4 for Dimensions
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASDimensions(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASDimensions(TreeNode node, string[] sList)
         {
             // The index below throws if the parent was never registered at level 2. The null check
             // only guards a missing database object.
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.DatabaseDimensions();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true, "Dimension.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList, true, "Dimension.ico");
                 }
             }
         }
@@ -829,18 +829,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS :level 4 for Cubes
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASCubes(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASCubes(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.Cubes();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true, "cube.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList, true, "cube.ico");
                 }
             }
         }
@@ -848,18 +848,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS level4 for DataSources
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASDataSources(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASDataSources(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null )
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.DataSources();
                 foreach(AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true, "DataSource.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList, true, "DataSource.ico");
                 }
             }
         }
@@ -867,18 +867,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS level4 for DataSourceViews
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASDataSourceViews(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASDataSourceViews(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.DataSourceviews();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true, "DataSourceview.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList, true, "DataSourceview.ico");
                 }
             }
         }
@@ -886,18 +886,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS level4 for Assemblies
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASAssemblies(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASAssemblies(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.Assemblies();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true, "Assembly.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList, true, "Assembly.ico");
                 }
             }
         }
@@ -905,18 +905,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS level4 for Mining Structures
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASMiningStructures(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASMiningStructures(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.DatabaseMiningStructures();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true,"MiningModel.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList, true,"MiningModel.ico");
                 }
             }
         }
@@ -924,18 +924,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS level4 for Database Roles
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASDatabaseRoles(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASDatabaseRoles(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.Roles();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true, "Role.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList, true, "Role.ico");
                 }
             }
         }
@@ -943,18 +943,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS level4 for Database Permissions
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASDatabasePermissions(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASDatabasePermissions(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.DatabasePermissions();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true, "Role.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList, true, "Role.ico");
                 }
             }
         }
@@ -962,18 +962,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS level4 for Database Accounts
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASAccounts(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASAccounts(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.Accounts();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true,"Folder.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList, true,"Folder.ico");
                 }
             }
         }
@@ -981,18 +981,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS level4 for Database Translations
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASTranslations(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASTranslations(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Database amod = (AMO_Database)amok.LevelObject;
             if (amod != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amod.DatabaseTranslations();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList, true, "translation.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList, true, "translation.ico");
                 }
             }
         }
@@ -1000,18 +1000,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS level4 for Role Members
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void AddTreeLevel4ASRoleMembers(TreeNode ben, string[] sList)
+        private void AddTreeLevel4ASRoleMembers(TreeNode node, string[] sList)
         {
-            AMO_Key amok = (AMO_Key)treelevel1[ben.Parent.Name];
+            AMO_Key amok = (AMO_Key)treelevel1[node.Parent.Name];
             AMO_Roles amor = (AMO_Roles)amok.LevelObject;
             if (amor != null)
             {
                 SortedList<string, VALMEDEX.AMO_Key> tslist = amor.Members();
                 foreach (AMO_Key n in tslist.Values)
                 {
-                    AddTreeLevel4AsGeneral(ben, n, sList,true,"user.ico");
+                    AddTreeLevel4AsGeneral(node, n, sList,true,"user.ico");
                 }
             }
         }
@@ -1027,29 +1027,29 @@ namespace TorroTix
             // Loads children on expand only. Collapse work is done in AfterCollapse.
             if (e.Action == TreeViewAction.Expand)
             {
-                TreeNode ben = e.Node;
+                TreeNode node = e.Node;
                 string[] sList;
-                sList = pathlist(ben.FullPath);
+                sList = pathlist(node.FullPath);
                 // Level-0 children are created by Addserver, so there is nothing to load here.
-                if (ben.Level == 0)
+                if (node.Level == 0)
                 {
                     
                 }
-                else if (ben.Level == 1)
+                else if (node.Level == 1)
                 {
-                    AddTreeLevel1(ben, sList);
+                    AddTreeLevel1(node, sList);
                 }
-                else if (ben.Level == 2)
+                else if (node.Level == 2)
                 {
-                    AddTreeLevel2(ben, sList);
+                    AddTreeLevel2(node, sList);
                 }
-                else if (ben.Level == 3)
+                else if (node.Level == 3)
                 {
-                    AddTreeLevel3(ben, sList);
+                    AddTreeLevel3(node, sList);
                 }
-                else if (ben.Level == 4)
+                else if (node.Level == 4)
                 {
-                    AddTreeLevel4(ben, sList);
+                    AddTreeLevel4(node, sList);
                 }
             }
             else
@@ -1064,12 +1064,12 @@ namespace TorroTix
         /// <param name="e">TreeViewEventArgs Details relevent to the tree events</param>
         private void treeView1_AfterExpand(object sender, TreeViewEventArgs e)
         {
-            TreeNode ben = e.Node;
+            TreeNode node = e.Node;
             // Only folder nodes switch icon. Nodes with their own icon keep it.
-            if(ben.ImageKey == @"Folder.ico")
+            if(node.ImageKey == @"Folder.ico")
             {
-                ben.ImageKey = "Folderopen.ico";
-                ben.SelectedImageKey = "Folderopen.ico";
+                node.ImageKey = "Folderopen.ico";
+                node.SelectedImageKey = "Folderopen.ico";
             }
             
         }
@@ -1084,28 +1084,28 @@ namespace TorroTix
             // Resets a collapsed node so the next expand reloads its children from the server.
             if (e.Action == TreeViewAction.Collapse)
             {
-                TreeNode ben = e.Node;
+                TreeNode node = e.Node;
                 // Children are replaced by a single dummy, discarding the loaded nodes and any
                 // deeper expansion state.
-                if (ben.Level >= 1)
+                if (node.Level >= 1)
                 {
-                    ben.Nodes.Clear();
+                    node.Nodes.Clear();
                     TreeNode Dummy = new TreeNode();
                     Dummy.Text = @"Dummy";
                     Dummy.Name = @"Dummy";
-                    ben.Nodes.Add(Dummy);
+                    node.Nodes.Add(Dummy);
                 }
                 // Level-0 nodes keep their children, because BeforeExpand cannot rebuild
                 // connection nodes.
-                if (ben.Level < 1)
+                if (node.Level < 1)
                 {
-                    ben.Collapse();
+                    node.Collapse();
                 }
                 // Restores the closed-folder icon set in AfterExpand.
-                if (ben.ImageKey == @"Folderopen.ico")
+                if (node.ImageKey == @"Folderopen.ico")
                 {
-                    ben.ImageKey = "Folder.ico";
-                    ben.SelectedImageKey = "Folder.ico";
+                    node.ImageKey = "Folder.ico";
+                    node.SelectedImageKey = "Folder.ico";
                 }
             }
         }
@@ -1116,36 +1116,36 @@ namespace TorroTix
         /// </summary>
         private void treeView1_AfterSelect(object sender, TreeViewEventArgs e)
         {
-            TreeNode ben = e.Node;
-            string[] sList = pathlist(ben.FullPath);
-            if(ben.Level == 0)
+            TreeNode node = e.Node;
+            string[] sList = pathlist(node.FullPath);
+            if(node.Level == 0)
             {
-                Treeviewproperties_level_0(ben,sList);
+                Treeviewproperties_level_0(node,sList);
             }
-            else if (ben.Level == 1)
+            else if (node.Level == 1)
             {
-                Treeviewproperties_level_1(ben, sList);
+                Treeviewproperties_level_1(node, sList);
             }
-            else if (ben.Level == 2)
+            else if (node.Level == 2)
             {
-                Treeviewproperties_level_2(ben, sList);
+                Treeviewproperties_level_2(node, sList);
             }
-            else if (ben.Level == 3)
+            else if (node.Level == 3)
             {
-                Treeviewproperties_level_3(ben, sList);
+                Treeviewproperties_level_3(node, sList);
             }
-            else if (ben.Level == 4)
+            else if (node.Level == 4)
             {
-                Treeviewproperties_level_4(ben, sList);
+                Treeviewproperties_level_4(node, sList);
             }
         }
 
         /// <summary>
         /// Used to set 4 detail
         /// </summary>
-        /// <param name="ben">TreeNode</param>
+        /// <param name="node">TreeNode</param>
         /// <returns>Treeview_Properties</returns>
-        private Treeview_Properties SetTreeviewProperties_General(TreeNode ben) 
+        private Treeview_Properties SetTreeviewProperties_General(TreeNode node) 
         {
             // A new ListView is created for every selection. It shares imageList1 so that item
             // ImageKey values resolve the same way as in the tree.
@@ -1154,7 +1154,7 @@ namespace TorroTix
             tvp.winlist.StateImageList = this.imageList1;
             tvp.winlist.SmallImageList = this.imageList1;
             tvp.winlist.LargeImageList = this.imageList1;
-            tvp.key = ben.FullPath;
+            tvp.key = node.FullPath;
             tvp.winimagelist = this.imageList1;
             return tvp;
         } 
@@ -1162,12 +1162,12 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS for connection to the server
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_0(TreeNode ben, string[] sList)
+        private void Treeviewproperties_level_0(TreeNode node, string[] sList)
         {
             // The server view lists every registered server, not only the selected one.
-            Treeview_Properties tvp = SetTreeviewProperties_General(ben);
+            Treeview_Properties tvp = SetTreeviewProperties_General(node);
 
             tvp.winlist.Columns.Add("Server");
             tvp.winlist.Columns.Add("Serevr Info");
@@ -1202,15 +1202,15 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS for connections to level 2 type Service Objects
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_1_AS(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_1_AS(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             tvp.imagekey = "Server_SSAS.ico";
             tvp.winlist.Columns.Add("Service Objects");
             
             // Lists the level-2 folders, each with the same icon it has in the tree.
-            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            foreach (System.Windows.Forms.TreeNode n in node.Nodes)
             {
                 sList = pathlist(n.FullPath);
                 ListViewItem newnode = new ListViewItem();
@@ -1249,25 +1249,25 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS for connections to level 1 type Service Objects
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_1(TreeNode ben, string[] sList)
+        private void Treeviewproperties_level_1(TreeNode node, string[] sList)
         {
-            Treeview_Properties tvp = SetTreeviewProperties_General(ben);
+            Treeview_Properties tvp = SetTreeviewProperties_General(node);
             // Loads the folders first when the node is still unloaded, so selecting it works
             // without expanding it.
-            if ((ben.Nodes.Count == 0) || (ben.Nodes[0].Name == "Dummy"))
+            if ((node.Nodes.Count == 0) || (node.Nodes[0].Name == "Dummy"))
             {
-                AddTreeLevel1(ben, sList);
+                AddTreeLevel1(node, sList);
             }
             // If nothing could be loaded, for example for another connection type, no view is
             // raised.
-            if ((ben.Nodes.Count > 0) && (ben.Nodes[0].Name != "Dummy") )
+            if ((node.Nodes.Count > 0) && (node.Nodes[0].Name != "Dummy") )
             {
-                sList = pathlist(ben.Nodes[0].FullPath);
+                sList = pathlist(node.Nodes[0].FullPath);
                 if (sList[1] == AnalysisService)
                 {
-                    Treeviewproperties_level_1_AS(ben,sList,tvp);
+                    Treeviewproperties_level_1_AS(node,sList,tvp);
                 }
             }
         }
@@ -1275,21 +1275,21 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS for connections to to level 2 type Selected passed
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_2(TreeNode ben, string[] sList)
+        private void Treeviewproperties_level_2(TreeNode node, string[] sList)
         {
-            Treeview_Properties tvp = SetTreeviewProperties_General(ben);
+            Treeview_Properties tvp = SetTreeviewProperties_General(node);
 
             // Always reloads. Existing nodes are kept, while their stored key objects are replaced
             // with fresh ones from the server.
-            AddTreeLevel2(ben, sList);
-            if ((ben.Nodes.Count > 0) && (ben.Nodes[0].Name != "Dummy"))
+            AddTreeLevel2(node, sList);
+            if ((node.Nodes.Count > 0) && (node.Nodes[0].Name != "Dummy"))
             {
-                sList = pathlist(ben.Nodes[0].FullPath);
+                sList = pathlist(node.Nodes[0].FullPath);
                 if (sList[1] == AnalysisService)
                 {
-                    Treeviewproperties_level_2_AS(ben, sList,tvp);
+                    Treeviewproperties_level_2_AS(node, sList,tvp);
                 }
             }
         }
@@ -1298,30 +1298,30 @@ namespace TorroTix
         /// To be used as server type AS for connections to to level 2 type Selected
         /// passed
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_2_AS(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_2_AS(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             // Branches on the folder Text in sList[2], taken from the first child's path.
             if (sList[2] == Sessions)
             {
-                Treeviewproperties_level_2_AS_Sessions(ben, sList, tvp);
+                Treeviewproperties_level_2_AS_Sessions(node, sList, tvp);
             }
             else if (sList[2] == Assemblies)
             {
-                Treeviewproperties_level_2_AS_Assembly(ben, sList, tvp);
+                Treeviewproperties_level_2_AS_Assembly(node, sList, tvp);
             }
             else if (sList[2] == DataBases)
             {
-                Treeviewproperties_level_2_AS_Database(ben, sList, tvp);
+                Treeviewproperties_level_2_AS_Database(node, sList, tvp);
             }
             else if (sList[2] == Roles)
             {
-                Treeviewproperties_level_2_AS_Roles(ben, sList, tvp);
+                Treeviewproperties_level_2_AS_Roles(node, sList, tvp);
             }
             else if (sList[2] == Traces)
             {
-                Treeviewproperties_level_2_AS_Traces(ben, sList, tvp);
+                Treeviewproperties_level_2_AS_Traces(node, sList, tvp);
             }
         }
 
@@ -1330,14 +1330,14 @@ namespace TorroTix
         /// To be used as server type AS for connections to to level 3 type Sessions
         /// For top - just a simple list on the main screen
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_2_AS_Sessions(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_2_AS_Sessions(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             // One row per user under Activities.
             tvp.imagekey = "Activity.ico";
             tvp.winlist.Columns.Add("Users");
-            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            foreach (System.Windows.Forms.TreeNode n in node.Nodes)
             {
                 sList = pathlist(n.FullPath);
                 ListViewItem newnode = new ListViewItem();
@@ -1351,7 +1351,7 @@ namespace TorroTix
         }
 
 
-        private void Treeviewproperties_level_2_AS_Assembly(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_2_AS_Assembly(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             tvp.imagekey = "Folder.ico";
             tvp.winlist.Columns.Add("Assembly");
@@ -1360,7 +1360,7 @@ namespace TorroTix
             tvp.winlist.Columns.Add("LastSchemaUpdate");
 
 
-            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            foreach (System.Windows.Forms.TreeNode n in node.Nodes)
             {
                 sList = pathlist(n.FullPath);
                 ListViewItem newnode = new ListViewItem();
@@ -1395,7 +1395,7 @@ namespace TorroTix
             this.tvs(this, tvp);
         }
 
-        private void Treeviewproperties_level_2_AS_Database(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_2_AS_Database(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             tvp.imagekey = "Folder.ico";
             tvp.winlist.Columns.Add("Database");
@@ -1410,7 +1410,7 @@ namespace TorroTix
             tvp.winlist.Columns.Add("DbStorageLocation");
             tvp.winlist.Columns.Add("CompatibilityLevel");
 
-            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            foreach (System.Windows.Forms.TreeNode n in node.Nodes)
             {
                 sList = pathlist(n.FullPath);
                 ListViewItem newnode = new ListViewItem();
@@ -1469,7 +1469,7 @@ namespace TorroTix
             this.tvs(this, tvp);
         }
 
-        private void Treeviewproperties_level_2_AS_Roles(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_2_AS_Roles(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             tvp.imagekey = @"Role.ico";
             tvp.winlist.Columns.Add("Role");
@@ -1477,7 +1477,7 @@ namespace TorroTix
             tvp.winlist.Columns.Add("CreatedTimestamp");
             tvp.winlist.Columns.Add("LastSchemaUpdate");
 
-            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            foreach (System.Windows.Forms.TreeNode n in node.Nodes)
             {
                 sList = pathlist(n.FullPath);
                 ListViewItem newnode = new ListViewItem();
@@ -1512,7 +1512,7 @@ namespace TorroTix
             this.tvs(this, tvp);
         }
 
-        private void Treeviewproperties_level_2_AS_Traces(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_2_AS_Traces(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             tvp.imagekey = @"performance.ico";
             tvp.winlist.Columns.Add(@"Trace");
@@ -1527,7 +1527,7 @@ namespace TorroTix
             tvp.winlist.Columns.Add(@"LogFileSize");
             tvp.winlist.Columns.Add(@"StopTime");
 
-            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            foreach (System.Windows.Forms.TreeNode n in node.Nodes)
             {
                 sList = pathlist(n.FullPath);
                 ListViewItem newnode = new ListViewItem();
@@ -1571,18 +1571,18 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS for connections to to level 3 type Service Objects
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_3(TreeNode ben, string[] sList)
+        private void Treeviewproperties_level_3(TreeNode node, string[] sList)
         {
-            Treeview_Properties tvp = SetTreeviewProperties_General(ben);
+            Treeview_Properties tvp = SetTreeviewProperties_General(node);
             // Loads the children first, so the view reflects the server even if the node was never
             // expanded.
-            AddTreeLevel3(ben, sList);
-            sList = pathlist(ben.FullPath);
+            AddTreeLevel3(node, sList);
+            sList = pathlist(node.FullPath);
             if (sList[1] == AnalysisService)
             {
-                Treeviewproperties_level_3_AS(ben, sList,tvp);
+                Treeviewproperties_level_3_AS(node, sList,tvp);
             }
         }
 
@@ -1590,29 +1590,29 @@ namespace TorroTix
         /// To be used as server type AS for connections to to level 4 type Selected
         /// passed
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_3_AS(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_3_AS(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             if (sList[2] == Sessions)
             {
-                Treeviewproperties_level_3_AS_Sessions(ben, sList,tvp);
+                Treeviewproperties_level_3_AS_Sessions(node, sList,tvp);
             }
             else if (sList[2] == Assemblies)
             {
-                Treeviewproperties_level_3_AS_Assembly(ben, sList,tvp);
+                Treeviewproperties_level_3_AS_Assembly(node, sList,tvp);
             }
             else if (sList[2] == DataBases)
             {
-                Treeviewproperties_level_3_AS_Database(ben, sList,tvp);
+                Treeviewproperties_level_3_AS_Database(node, sList,tvp);
             }
             else if (sList[2] == Roles)
             {
-                Treeviewproperties_level_3_AS_Roles(ben, sList,tvp);
+                Treeviewproperties_level_3_AS_Roles(node, sList,tvp);
             }
             else if (sList[2] == Traces)
             {
-                Treeviewproperties_level_3_AS_Traces(ben, sList,tvp);
+                Treeviewproperties_level_3_AS_Traces(node, sList,tvp);
             }
         }
 
@@ -1620,16 +1620,16 @@ namespace TorroTix
         /// To be used as server type AS for connections to to level 3 type Selected
         /// passed
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_3_AS_Sessions(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_3_AS_Sessions(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             tvp.imagekey = "user.ico";
             tvp.winlist.Columns.Add("SessionID");
             tvp.winlist.Columns.Add("CurrentDatabase");
             tvp.winlist.Columns.Add("StartTime");
             tvp.winlist.Columns.Add("SPID");
-            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            foreach (System.Windows.Forms.TreeNode n in node.Nodes)
             {
                 sList = pathlist(n.FullPath);
                 ListViewItem newnode = new ListViewItem();
@@ -1672,12 +1672,12 @@ namespace TorroTix
             this.tvs(this, tvp);
         }
 
-        private void Treeviewproperties_level_3_AS_Assembly(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_3_AS_Assembly(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             // One row for the selected assembly, raised only when its object is found.
-            if (treelevel1.ContainsKey(ben.Name))
+            if (treelevel1.ContainsKey(node.Name))
             {
-                AMO_Key amok = (AMO_Key)treelevel1[ben.Name];
+                AMO_Key amok = (AMO_Key)treelevel1[node.Name];
                 if (amok.LevelObject is Microsoft.AnalysisServices.Assembly)
                 {
                     Microsoft.AnalysisServices.Assembly a_a = (Microsoft.AnalysisServices.Assembly)amok.LevelObject;
@@ -1709,23 +1709,23 @@ namespace TorroTix
                 }
             }
         }
-        private void Treeviewproperties_level_3_AS_Database(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_3_AS_Database(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             tvp.imagekey = "ASDatabase.ico";
             tvp.winlist.Columns.Add("Name");
             tvp.winlist.Columns.Add("Count");
-            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            foreach (System.Windows.Forms.TreeNode n in node.Nodes)
             {
                 sList = pathlist(n.FullPath);
                 ListViewItem newnode = new ListViewItem();
                 AMO_Key amok = null;
                 AMO_Database amod = null;
                 {
-                    // ben.Name is the database key. Each count below fetches the whole collection
+                    // node.Name is the database key. Each count below fetches the whole collection
                     // just to take its size.
-                    if (treelevel1.ContainsKey(ben.Name))
+                    if (treelevel1.ContainsKey(node.Name))
                     {
-                        amok = (AMO_Key)treelevel1[ben.Name];
+                        amok = (AMO_Key)treelevel1[node.Name];
                         if (amok.LevelObject is VALMEDEX.AMO_Database)
                         {
                             amod = (AMO_Database)amok.LevelObject;
@@ -1783,14 +1783,14 @@ namespace TorroTix
             this.tvs(this, tvp);
         }
 
-        private void Treeviewproperties_level_3_AS_Roles(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_3_AS_Roles(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             // The role's sub-folders with their counts; Members is the only one.
             tvp.imagekey = "users.ico";
             tvp.winlist.Columns.Add("Name");
             tvp.winlist.Columns.Add("Count");
-            AMO_Roles amor = treelevel1.ContainsKey(ben.Name) ? ((AMO_Key)treelevel1[ben.Name]).LevelObject as AMO_Roles : null;
-            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            AMO_Roles amor = treelevel1.ContainsKey(node.Name) ? ((AMO_Key)treelevel1[node.Name]).LevelObject as AMO_Roles : null;
+            foreach (System.Windows.Forms.TreeNode n in node.Nodes)
             {
                 sList = pathlist(n.FullPath);
                 ListViewItem newnode = new ListViewItem();
@@ -1806,13 +1806,13 @@ namespace TorroTix
             gtvp = tvp;
             this.tvs(this, tvp);
         }
-        private void Treeviewproperties_level_3_AS_Traces(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_3_AS_Traces(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             // The view is raised only when the trace object is found. Otherwise the previous view
             // stays current.
-            if (treelevel1.ContainsKey(ben.Name))
+            if (treelevel1.ContainsKey(node.Name))
             {
-                AMO_Key amok = (AMO_Key)treelevel1[ben.Name];
+                AMO_Key amok = (AMO_Key)treelevel1[node.Name];
                 if (amok.LevelObject is VALMEDEX.AMO_Traces)
                 {
                     VALMEDEX.AMO_Traces amot = (VALMEDEX.AMO_Traces)amok.LevelObject;
@@ -1867,30 +1867,30 @@ namespace TorroTix
         /// <summary>
         /// To be used as server type AS for connections to to level 4 nodes
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_4(TreeNode ben, string[] sList)
+        private void Treeviewproperties_level_4(TreeNode node, string[] sList)
         {
-            Treeview_Properties tvp = SetTreeviewProperties_General(ben);
+            Treeview_Properties tvp = SetTreeviewProperties_General(node);
 
             // Loads level-5 children. Leaves such as sessions have none, so the branch below falls
             // back to the node itself.
-            AddTreeLevel4(ben, sList);
-            if ((ben.Nodes.Count > 0) && (ben.Nodes[0].Name != "Dummy"))
+            AddTreeLevel4(node, sList);
+            if ((node.Nodes.Count > 0) && (node.Nodes[0].Name != "Dummy"))
             {
-                sList = pathlist(ben.Nodes[0].FullPath);
+                sList = pathlist(node.Nodes[0].FullPath);
                 if (sList[1] == AnalysisService)
                 {
-                    Treeviewproperties_level_4_AS(ben, sList,tvp);
+                    Treeviewproperties_level_4_AS(node, sList,tvp);
                 }
             }
-            else if ((ben.Name != "Dummy") && treelevel2.ContainsKey(ben.FullPath))
+            else if ((node.Name != "Dummy") && treelevel2.ContainsKey(node.FullPath))
             {
                 // Reached for session leaves that are registered in treelevel2.
-                sList = pathlist(ben.FullPath);
+                sList = pathlist(node.FullPath);
                 if (sList[1] == AnalysisService)
                 {
-                    Treeviewproperties_level_4_AS(ben, sList,tvp);
+                    Treeviewproperties_level_4_AS(node, sList,tvp);
                 }
 
             }
@@ -1901,29 +1901,29 @@ namespace TorroTix
         /// To be used as server type AS for connections to to level 4 type Selected
         /// passed
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_4_AS(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_4_AS(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             if (sList[2] == Sessions)
             {
-                Treeviewproperties_level_4_AS_Sessions(ben, sList,tvp);
+                Treeviewproperties_level_4_AS_Sessions(node, sList,tvp);
             }
             else if (sList[2] == Assemblies)
             {
-                Treeviewproperties_level_4_AS_Assembly(ben, sList,tvp);
+                Treeviewproperties_level_4_AS_Assembly(node, sList,tvp);
             }
             else if (sList[2] == DataBases)
             {
-                Treeviewproperties_level_4_AS_Database(ben, sList,tvp);
+                Treeviewproperties_level_4_AS_Database(node, sList,tvp);
             }
             else if (sList[2] == Roles)
             {
-                Treeviewproperties_level_4_AS_Roles(ben, sList,tvp);
+                Treeviewproperties_level_4_AS_Roles(node, sList,tvp);
             }
             else if (sList[2] == Traces)
             {
-                Treeviewproperties_level_4_AS_Traces(ben, sList,tvp);
+                Treeviewproperties_level_4_AS_Traces(node, sList,tvp);
             }
         }
 
@@ -1931,9 +1931,9 @@ namespace TorroTix
         /// To be used as server type AS for connections to to level 4 type Selected
         /// passed
         /// </summary>
-        /// <param name="ben">Full name of the node</param>
+        /// <param name="node">Full name of the node</param>
         /// <param name="sList">path list</param>
-        private void Treeviewproperties_level_4_AS_Sessions(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_4_AS_Sessions(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             tvp.imagekey = "Session.ico";
             tvp.winlist.Columns.Add("SessionID");
@@ -1947,16 +1947,16 @@ namespace TorroTix
                 AMO_Key amok = null;
                 AMO_SessionData amosc = null;
                 // A single row for the selected session, keyed by its Name.
-                if (treelevel2.ContainsKey(ben.Name))
+                if (treelevel2.ContainsKey(node.Name))
                 {
-                    amok = (AMO_Key)treelevel2[ben.Name];
+                    amok = (AMO_Key)treelevel2[node.Name];
                     if (amok.LevelObject is VALMEDEX.AMO_SessionData)
                     {
                         amosc = (AMO_SessionData)amok.LevelObject;
                     }
                 }
-                newnode.Name = ben.Name;
-                newnode.Text = ben.Text;
+                newnode.Name = node.Name;
+                newnode.Text = node.Text;
                 if (amosc!=null)
                 {
                     newnode.SubItems.Add(amosc.SESSION_CURRENT_DATABASE);
@@ -1981,16 +1981,16 @@ namespace TorroTix
             gtvp = tvp;
             this.tvs(this, tvp);
         }
-        private void Treeviewproperties_level_4_AS_Assembly(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_4_AS_Assembly(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
 
         }
-        private void Treeviewproperties_level_4_AS_Database(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_4_AS_Database(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             // One row per object in the selected sub-folder, each with its icon in the tree.
-            tvp.imagekey = ben.ImageKey;
-            tvp.winlist.Columns.Add(ben.Text);
-            foreach (System.Windows.Forms.TreeNode n in ben.Nodes)
+            tvp.imagekey = node.ImageKey;
+            tvp.winlist.Columns.Add(node.Text);
+            foreach (System.Windows.Forms.TreeNode n in node.Nodes)
             {
                 ListViewItem newnode = new ListViewItem();
                 newnode.Name = n.Name;
@@ -2002,12 +2002,12 @@ namespace TorroTix
             this.tvs(this, tvp);
         }
 
-        private void Treeviewproperties_level_4_AS_Roles(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_4_AS_Roles(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
             // A role's Members folder lists its members as a database sub-folder lists its objects.
-            Treeviewproperties_level_4_AS_Database(ben, sList, tvp);
+            Treeviewproperties_level_4_AS_Database(node, sList, tvp);
         }
-        private void Treeviewproperties_level_4_AS_Traces(TreeNode ben, string[] sList, Treeview_Properties tvp)
+        private void Treeviewproperties_level_4_AS_Traces(TreeNode node, string[] sList, Treeview_Properties tvp)
         {
 
         }
