@@ -89,44 +89,44 @@ namespace TorroTix
         private System.Windows.Forms.ImageList imageList1;
 
         /// <summary>
-        /// InitializeComponentint must run second, because its context menu is registered with the
+        /// InitializeContextMenu must run second, because its context menu is registered with the
         /// components container that InitializeComponent creates.
         /// </summary>
         public treeview()
         {
             InitializeComponent();
-            this.InitializeComponentint();
+            this.InitializeContextMenu();
         }
 
         ContextMenuStrip contextMenuStripASActivities;
-        ToolStripMenuItem cancelConnectionToolStripMenuItem;
+        ToolStripMenuItem cancelSessionToolStripMenuItem;
         ToolStripMenuItem cancelCommandToolStripMenuItem;
         /// <summary>
         /// Builds the session context menu. Because it lives in components, it is disposed with the
         /// control.
         /// </summary>
-        private void InitializeComponentint()
+        private void InitializeContextMenu()
         {
             this.SuspendLayout();
             // 
             // contextMenuStripASActivities
             // 
             this.contextMenuStripASActivities = new System.Windows.Forms.ContextMenuStrip(this.components);
-            this.cancelConnectionToolStripMenuItem = new System.Windows.Forms.ToolStripMenuItem();
+            this.cancelSessionToolStripMenuItem = new System.Windows.Forms.ToolStripMenuItem();
             this.cancelCommandToolStripMenuItem = new System.Windows.Forms.ToolStripMenuItem();
             this.contextMenuStripASActivities.SuspendLayout();
             this.contextMenuStripASActivities.Items.AddRange(new System.Windows.Forms.ToolStripItem[] {
-            this.cancelConnectionToolStripMenuItem,
+            this.cancelSessionToolStripMenuItem,
             this.cancelCommandToolStripMenuItem});
             this.contextMenuStripASActivities.Name = "contextMenuStripASActivities";
             this.contextMenuStripASActivities.Size = new System.Drawing.Size(153, 48);
             // 
-            // cancelConnectionToolStripMenuItem
+            // cancelSessionToolStripMenuItem
             // 
-            this.cancelConnectionToolStripMenuItem.Name = "cancelSessionToolStripMenuItem";
-            this.cancelConnectionToolStripMenuItem.Size = new System.Drawing.Size(152, 22);
-            this.cancelConnectionToolStripMenuItem.Text = "Cancel Session";
-            this.cancelConnectionToolStripMenuItem.Click += new System.EventHandler(this.cancelConnectionToolStripMenuItem_Click);
+            this.cancelSessionToolStripMenuItem.Name = "cancelSessionToolStripMenuItem";
+            this.cancelSessionToolStripMenuItem.Size = new System.Drawing.Size(152, 22);
+            this.cancelSessionToolStripMenuItem.Text = "Cancel Session";
+            this.cancelSessionToolStripMenuItem.Click += new System.EventHandler(this.cancelSessionToolStripMenuItem_Click);
             // 
             // cancelCommandToolStripMenuItem
             // 
@@ -187,7 +187,7 @@ namespace TorroTix
         /// Cancels the whole session whose ID is the fifth path segment. On success it removes the
         /// session from the map, the tree and the list.
         /// </summary>
-        private void cancelConnectionToolStripMenuItem_Click(object sender, EventArgs e)
+        private void cancelSessionToolStripMenuItem_Click(object sender, EventArgs e)
         {
             System.Windows.Forms.ListView lw = this.gtvp.winlist;
             string commandString = string.Empty;
