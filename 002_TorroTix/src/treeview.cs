@@ -151,9 +151,8 @@ namespace TorroTix
                 // The list item Name equals the session's tree node Name, so spath follows the
                 // same layout as sList.
                 string[] spath = pathlist(lw.SelectedItems[0].Name);
-                // Rebuilds the level-1 key with a literal backslash. This only matches treelevel0
-                // while PathSeparator stays at its default of "\".
-                amocon = (VALMEDEX.AMO_Server)treelevel0[spath[0] + '\\' + spath[1]];
+                // Rebuilds the level-1 key as Addserver builds it.
+                amocon = (VALMEDEX.AMO_Server)treelevel0[spath[0] + this.treeView1.PathSeparator + spath[1]];
                 // The indexer throws KeyNotFoundException if the row's Name was never registered
                 // in treelevel2.
                 AMO_Key amok = (AMO_Key)treelevel2[lw.SelectedItems[0].Name];
@@ -194,7 +193,7 @@ namespace TorroTix
             if (lw.SelectedItems.Count == 1)
             {
                 string[] spath = pathlist(lw.SelectedItems[0].Name);
-                amocon = (VALMEDEX.AMO_Server)treelevel0[spath[0] + '\\' + spath[1]];
+                amocon = (VALMEDEX.AMO_Server)treelevel0[spath[0] + this.treeView1.PathSeparator + spath[1]];
                 // The session ID comes from a node Name, so it is XML-escaped before it goes into
                 // the command text.
                 commandString = @"<Cancel xmlns='http://schemas.microsoft.com/analysisservices/2003/engine'>" +
@@ -211,9 +210,7 @@ namespace TorroTix
                         treelevel2.Remove(lw.SelectedItems[0].Name);
                         // Find with true searches every level. Taking [0] assumes the node is
                         // still in the tree.
-                        TreeNode[] TListTN= treeView1.Nodes.Find(lw.SelectedItems[0].Name,true);
-                        TreeNode Tthreadnode = TListTN[0];
-                        Tthreadnode.Remove();
+                        treeView1.Nodes.Find(lw.SelectedItems[0].Name, true)[0].Remove();
                         // Done last, because SelectedItems[0] is read by the two lines above.
                         lw.Items.Remove(lw.SelectedItems[0]);
                     }
@@ -654,7 +651,7 @@ namespace TorroTix
             // sList[3] is the user segment. It is passed with "/" replaced by "\", because a "\"
             // inside the segment would be split as the path separator. The sessions come from the
             // server the user node is under.
-            amocon = (VALMEDEX.AMO_Server)treelevel0[sList[0] + '\\' + sList[1]];
+            amocon = (VALMEDEX.AMO_Server)treelevel0[sList[0] + this.treeView1.PathSeparator + sList[1]];
             System.Collections.Generic.SortedList<string, AMO_Key> amoD = amocon.Sessions(sList[3].Replace("/", @"\"));
             foreach(AMO_Key n in amoD.Values)
             {
@@ -1372,12 +1369,12 @@ namespace TorroTix
                 AMO_Key amok = (AMO_Key)treelevel1[n.Name];
                 if (amok.LevelObject is Microsoft.AnalysisServices.Assembly)
                 {
-                    Microsoft.AnalysisServices.Assembly a_a = (Microsoft.AnalysisServices.Assembly)amok.LevelObject;
-                    newnode.SubItems.Add(a_a.Description);
-                    newnode.SubItems.Add(a_a.CreatedTimestamp.ToString());
-                    newnode.SubItems.Add(a_a.LastSchemaUpdate.ToString());
+                    Microsoft.AnalysisServices.Assembly assembly = (Microsoft.AnalysisServices.Assembly)amok.LevelObject;
+                    newnode.SubItems.Add(assembly.Description);
+                    newnode.SubItems.Add(assembly.CreatedTimestamp.ToString());
+                    newnode.SubItems.Add(assembly.LastSchemaUpdate.ToString());
                     // Assemblies that are not loaded are shown red.
-                    if (a_a.IsLoaded)
+                    if (assembly.IsLoaded)
                     {
                         newnode.BackColor = Color.Transparent;
                         newnode.ForeColor = Color.Black;
@@ -1422,36 +1419,36 @@ namespace TorroTix
                 AMO_Key amok = (AMO_Key)treelevel1[n.Name];
                 if (amok.LevelObject is VALMEDEX.AMO_Database)
                 {
-                    VALMEDEX.AMO_Database sa_d = (VALMEDEX.AMO_Database)amok.LevelObject;
-                    Database abd = sa_d.amodatabase();
+                    VALMEDEX.AMO_Database amod = (VALMEDEX.AMO_Database)amok.LevelObject;
+                    Database database = amod.amodatabase();
                     //actually get the up to date info
-                    abd.Refresh();
-                    newnode.SubItems.Add(abd.Description);
-                    newnode.SubItems.Add(abd.CreatedTimestamp.ToString());
-                    newnode.SubItems.Add(abd.LastSchemaUpdate.ToString());
-                    newnode.SubItems.Add(abd.LastProcessed.ToString());
-                    newnode.SubItems.Add(abd.EstimatedSize.ToString());
-                    newnode.SubItems.Add(abd.ModelType.ToString());
-                    newnode.SubItems.Add(abd.ProcessingPriority.ToString());
-                    newnode.SubItems.Add(abd.ReadWriteMode.ToString());
+                    database.Refresh();
+                    newnode.SubItems.Add(database.Description);
+                    newnode.SubItems.Add(database.CreatedTimestamp.ToString());
+                    newnode.SubItems.Add(database.LastSchemaUpdate.ToString());
+                    newnode.SubItems.Add(database.LastProcessed.ToString());
+                    newnode.SubItems.Add(database.EstimatedSize.ToString());
+                    newnode.SubItems.Add(database.ModelType.ToString());
+                    newnode.SubItems.Add(database.ProcessingPriority.ToString());
+                    newnode.SubItems.Add(database.ReadWriteMode.ToString());
                     // A null storage location is shown as "Server Default".
-                    if (abd.DbStorageLocation == null)
+                    if (database.DbStorageLocation == null)
                     {
                         newnode.SubItems.Add("Server Default");
                     }
                     else
                     {
-                        newnode.SubItems.Add(abd.DbStorageLocation);
+                        newnode.SubItems.Add(database.DbStorageLocation);
                     }
-                    newnode.SubItems.Add(abd.CompatibilityLevel.ToString());
+                    newnode.SubItems.Add(database.CompatibilityLevel.ToString());
                     // Green means processed, yellow means partially processed, and any other state
                     // is red.
-                    if (abd.State == AnalysisState.Processed)
+                    if (database.State == AnalysisState.Processed)
                     {
                         newnode.BackColor = Color.Green;
                         newnode.ForeColor = Color.White;
                     }
-                    else if (abd.State == AnalysisState.PartiallyProcessed)
+                    else if (database.State == AnalysisState.PartiallyProcessed)
                     {
                         newnode.BackColor = Color.Yellow;
                         newnode.ForeColor = Color.Black;
@@ -1680,20 +1677,20 @@ namespace TorroTix
                 AMO_Key amok = (AMO_Key)treelevel1[node.Name];
                 if (amok.LevelObject is Microsoft.AnalysisServices.Assembly)
                 {
-                    Microsoft.AnalysisServices.Assembly a_a = (Microsoft.AnalysisServices.Assembly)amok.LevelObject;
+                    Microsoft.AnalysisServices.Assembly assembly = (Microsoft.AnalysisServices.Assembly)amok.LevelObject;
                     tvp.imagekey = "Assembly.ico";
                     tvp.winlist.Columns.Add("Assembly");
                     tvp.winlist.Columns.Add("Description");
                     tvp.winlist.Columns.Add("CreatedTimestamp");
                     tvp.winlist.Columns.Add("LastSchemaUpdate");
                     ListViewItem newnode = new ListViewItem();
-                    newnode.Name = a_a.Name;
-                    newnode.Text = a_a.Name;
+                    newnode.Name = assembly.Name;
+                    newnode.Text = assembly.Name;
                     newnode.ImageKey = "Assembly.ico";
-                    newnode.SubItems.Add(a_a.Description);
-                    newnode.SubItems.Add(a_a.CreatedTimestamp.ToString());
-                    newnode.SubItems.Add(a_a.LastSchemaUpdate.ToString());
-                    if (a_a.IsLoaded)
+                    newnode.SubItems.Add(assembly.Description);
+                    newnode.SubItems.Add(assembly.CreatedTimestamp.ToString());
+                    newnode.SubItems.Add(assembly.LastSchemaUpdate.ToString());
+                    if (assembly.IsLoaded)
                     {
                         newnode.BackColor = Color.Transparent;
                         newnode.ForeColor = Color.Black;
