@@ -12,7 +12,7 @@ Public  Class VALMEDEX_Explorer
     Private WithEvents pImageList As VALMEDEX_Explorer_ImageList
     Private WithEvents pContextMenu As VALMEDEX_Explorer_TreeViewMenu
 
-    Private Const c_ConnectiuonString As String = "Provider=MSOLAP;Integrated Security=SSPI;Persist Security Info=False;Data Source={0}"
+    Private Const c_ConnectionString As String = "Provider=MSOLAP;Integrated Security=SSPI;Persist Security Info=False;Data Source={0}"
 #End Region
 #Region "sub controls"
 
@@ -139,7 +139,7 @@ Public  Class VALMEDEX_Explorer
     Private Sub AddServer(ServerName As String)
         ' The index is the count before adding, so servers get 0, 1, 2 in order of addition. A
         ' name already present is ignored and the tree is left unchanged.
-        Dim lServer As New VALMEDEX_Explorer_Servers(pslServers.Count, Replace(c_ConnectiuonString, "{0}", ServerName))
+        Dim lServer As New VALMEDEX_Explorer_Servers(pslServers.Count, Replace(c_ConnectionString, "{0}", ServerName))
         If Not pslServers.ContainsKey(lServer.SSAS_Server_Index) And Not pslServerNames.ContainsKey(ServerName) Then
             If Not pslServers.ContainsKey(lServer.SSAS_Server_Index) Then pslServers.Add(lServer.SSAS_Server_Index, lServer)
             If Not pslServerNames.ContainsKey(ServerName) Then pslServerNames.Add(ServerName, lServer)
@@ -179,8 +179,7 @@ Public  Class VALMEDEX_Explorer
             Case 0
                 '<servers:>
                 If pslServers.ContainsKey(e.Node.Name) Then
-                    Dim levelenumertor As TreeNode = e.Node
-                    Dim lserver As VALMEDEX_Explorer_Servers = pslServers.Item(levelenumertor.Name)
+                    Dim lserver As VALMEDEX_Explorer_Servers = pslServers.Item(e.Node.Name)
                     lserver.Expand(e.Node.Level, Split(e.Node.FullPath, e.Node.TreeView.PathSeparator))
 
                 Else
@@ -189,8 +188,7 @@ Public  Class VALMEDEX_Explorer
             Case 1
                 '<server><databases/roles/...>
                 If pslServers.ContainsKey(e.Node.Parent.Name) Then
-                    Dim levelenumertor As TreeNode = e.Node
-                    Dim lserver As VALMEDEX_Explorer_Servers = pslServers.Item(levelenumertor.Parent.Name)
+                    Dim lserver As VALMEDEX_Explorer_Servers = pslServers.Item(e.Node.Parent.Name)
                     lserver.Expand(e.Node.Level, Split(e.Node.FullPath, e.Node.TreeView.PathSeparator))
                 Else
                     If e.Node.Name.Length > 0 Then Debug.WriteLine("Level " & e.Node.Level.ToString & " " & e.Node.Name) Else Debug.WriteLine("Level " & e.Node.Level.ToString & " " & e.Node.Text)
@@ -200,8 +198,7 @@ Public  Class VALMEDEX_Explorer
 
 
                 If pslServers.ContainsKey(e.Node.Parent.Parent.Name) Then
-                    Dim levelenumertor As TreeNode = e.Node
-                    Dim lserver As VALMEDEX_Explorer_Servers = pslServers.Item(levelenumertor.Parent.Parent.Name)
+                    Dim lserver As VALMEDEX_Explorer_Servers = pslServers.Item(e.Node.Parent.Parent.Name)
                     lserver.Expand(e.Node.Level, Split(e.Node.FullPath, e.Node.TreeView.PathSeparator))
                 Else
                     If e.Node.Name.Length > 0 Then Debug.WriteLine("Level " & e.Node.Level.ToString & " " & e.Node.Name) Else Debug.WriteLine("Level " & e.Node.Level.ToString & " " & e.Node.Text)
@@ -209,8 +206,7 @@ Public  Class VALMEDEX_Explorer
             Case 3
                 '<server><database><cube><measures/calculations/....>
                 If pslServers.ContainsKey(e.Node.Parent.Parent.Parent.Name) Then
-                    Dim levelenumertor As TreeNode = e.Node
-                    Dim lserver As VALMEDEX_Explorer_Servers = pslServers.Item(levelenumertor.Parent.Parent.Parent.Name)
+                    Dim lserver As VALMEDEX_Explorer_Servers = pslServers.Item(e.Node.Parent.Parent.Parent.Name)
                     lserver.Expand(e.Node.Level, Split(e.Node.FullPath, e.Node.TreeView.PathSeparator))
                 Else
                     If e.Node.Name.Length > 0 Then Debug.WriteLine("Level " & e.Node.Level.ToString & " " & e.Node.Name) Else Debug.WriteLine("Level " & e.Node.Level.ToString & " " & e.Node.Text)
