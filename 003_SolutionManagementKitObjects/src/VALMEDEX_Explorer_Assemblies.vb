@@ -18,10 +18,7 @@ Public Class VALMEDEX_Explorer_Assemblies
     Public Property SSAS_Server As Server
     Public Property SSAS_Assembly As Assembly
 
-    ''' <summary>
-    ''' Despite the name, this returns this assembly's node, not a database node.
-    ''' </summary>
-    Public Property SSAS_DataBase_Node() As TreeNode
+    Public Property SSAS_Assembly_Node() As TreeNode
         Get
             Return pTreeNodeAssembly
         End Get

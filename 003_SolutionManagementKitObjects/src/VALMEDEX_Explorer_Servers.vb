@@ -31,7 +31,7 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
     Const InternalLevelID As Integer = 0
 
     Public Event RefreshedServer(ByVal Sender As Object, ByVal SSAS_Server_PropertyPage As ListView, ByVal SSAS_Server_PropertyPage_Item As ListViewItem)
-    Private Event pRefreshedServer(ByVal SSAS_Server_PropertyPage As ListView, ByVal SSAS_Sever_PropertyPage_Item As ListViewItem)
+    Private Event pRefreshedServer(ByVal SSAS_Server_PropertyPage As ListView, ByVal SSAS_Server_PropertyPage_Item As ListViewItem)
 
     ReadOnly Property SSAS_Server_Index() As String
         Get
@@ -194,7 +194,7 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
                         pTreeNodeServer.ObjectTreeNode.Nodes.Item("Assemblies").Nodes.Clear()
                         For Each gSSAS_Assembly1 As Microsoft.AnalysisServices.Assembly In SSAS_Server.Assemblies
                             gSSAS_Assembly = New VALMEDEX_Explorer_Assemblies(Me.SSAS_Server, gSSAS_Assembly1)
-                            pTreeNodeServer.ObjectTreeNode.Nodes.Item("Assemblies").Nodes.Add(gSSAS_Assembly.SSAS_DataBase_Node)
+                            pTreeNodeServer.ObjectTreeNode.Nodes.Item("Assemblies").Nodes.Add(gSSAS_Assembly.SSAS_Assembly_Node)
                             If Me.pslAssemblies.ContainsKey(gSSAS_Assembly.SSAS_Assembly_Index) = False Then
                                 Me.pslAssemblies.Add(gSSAS_Assembly.SSAS_Assembly_Index, gSSAS_Assembly)
                             End If
@@ -203,7 +203,7 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
                         pTreeNodeServer.ObjectTreeNode.Nodes.Item("Traces").Nodes.Clear()
                         For Each gSSAS_Trace1 As Microsoft.AnalysisServices.Trace In SSAS_Server.Traces
                             gSSAS_Trace = New VALMEDEX_Explorer_Traces(Me.SSAS_Server, gSSAS_Trace1)
-                            pTreeNodeServer.ObjectTreeNode.Nodes.Item("Traces").Nodes.Add(gSSAS_Trace.SSAS_DataBase_Node)
+                            pTreeNodeServer.ObjectTreeNode.Nodes.Item("Traces").Nodes.Add(gSSAS_Trace.SSAS_Trace_Node)
 
                             If Me.pslTraces.ContainsKey(gSSAS_Trace.SSAS_Trace_Index) = False Then
                                 Me.pslTraces.Add(gSSAS_Trace.SSAS_Trace_Index, gSSAS_Trace)

@@ -18,10 +18,7 @@ Public Class VALMEDEX_Explorer_Traces
     Public Property SSAS_Server As Server
     Public Property SSAS_Trace As Microsoft.AnalysisServices.Trace
 
-    ''' <summary>
-    ''' Despite the name, this returns this trace's node, not a database node.
-    ''' </summary>
-    Public Property SSAS_DataBase_Node() As TreeNode
+    Public Property SSAS_Trace_Node() As TreeNode
         Get
             Return pTreeNodeTrace
         End Get
