@@ -229,8 +229,8 @@ Public Class VALMEDEX_Explorer_Server_Activities
         ' The root is named after connection 0's own SessionID.
         pTreeNodeActivities.Name = pADOMD_Connection(0).SessionID
         pTreeNodeActivities.Text = "Users"
-        pTreeNodeActivities.ImageIndex = 21
-        pTreeNodeActivities.SelectedImageIndex = 21
+        pTreeNodeActivities.ImageIndex = VALMEDEX_Explorer_Icons.Users
+        pTreeNodeActivities.SelectedImageIndex = VALMEDEX_Explorer_Icons.Users
         pADOMD_Reader(0) = QueryUsers()
         If Not IsNothing(pADOMD_Reader(0)) Then
 
@@ -251,8 +251,8 @@ Public Class VALMEDEX_Explorer_Server_Activities
                         Dim vTreeNodeUser As New TreeNode
                         vTreeNodeUser.Name = pADOMD_Reader(0)("SESSION_USER_NAME")
                         vTreeNodeUser.Text = pADOMD_Reader(0)("SESSION_USER_NAME")
-                        vTreeNodeUser.ImageIndex = 20
-                        vTreeNodeUser.SelectedImageIndex = 20
+                        vTreeNodeUser.ImageIndex = VALMEDEX_Explorer_Icons.User
+                        vTreeNodeUser.SelectedImageIndex = VALMEDEX_Explorer_Icons.User
                         pTreeNodeActivities.Nodes.Add(vTreeNodeUser)
                         ' --- Save In Sorted List to access quiclylater (i.e.: Expand onlu after metadata sync)
                         pslUsersTreeNodes.Add(pADOMD_Reader(0)("SESSION_USER_NAME"), vTreeNodeUser)
