@@ -89,56 +89,56 @@ Public Class VALMEDEX_Explorer_DataBases
     ''' </summary>
     Private ReadOnly Property TreeNode_Datasources As TreeNode
         Get
-            Dim oTreeNode_Datasource As New TreeNode("DataSources...")
-            pTreeNode_DataSource.Nodes.Add(oTreeNode_Datasource)
+            Dim oTreeNode_Placeholder As New TreeNode("DataSources...")
+            pTreeNode_DataSource.Nodes.Add(oTreeNode_Placeholder)
             Return pTreeNode_DataSource
         End Get
     End Property
 
     Private ReadOnly Property TreeNode_DatasourceViews As TreeNode
         Get
-            Dim oTreeNode_Datasource As New TreeNode("DataSources...")
-            pTreeNode_DataSourceView.Nodes.Add(oTreeNode_Datasource)
+            Dim oTreeNode_Placeholder As New TreeNode("DataSources...")
+            pTreeNode_DataSourceView.Nodes.Add(oTreeNode_Placeholder)
             Return pTreeNode_DataSourceView
         End Get
     End Property
 
     Private ReadOnly Property TreeNode_Dimensions As TreeNode
         Get
-            Dim oTreeNode_Datasource As New TreeNode("DataSources...")
-            pTreeNode_Dimensions.Nodes.Add(oTreeNode_Datasource)
+            Dim oTreeNode_Placeholder As New TreeNode("DataSources...")
+            pTreeNode_Dimensions.Nodes.Add(oTreeNode_Placeholder)
             Return pTreeNode_Dimensions
         End Get
     End Property
 
     Private ReadOnly Property TreeNode_Cubes As TreeNode
         Get
-            Dim oTreeNode_Datasource As New TreeNode("DataSources...")
-            pTreeNode_Cubes.Nodes.Add(oTreeNode_Datasource)
+            Dim oTreeNode_Placeholder As New TreeNode("DataSources...")
+            pTreeNode_Cubes.Nodes.Add(oTreeNode_Placeholder)
             Return pTreeNode_Cubes
         End Get
     End Property
 
     Private ReadOnly Property TreeNode_MiningStructures As TreeNode
         Get
-            Dim oTreeNode_Datasource As New TreeNode("DataSources...")
-            pTreeNode_MiningStructure.Nodes.Add(oTreeNode_Datasource)
+            Dim oTreeNode_Placeholder As New TreeNode("DataSources...")
+            pTreeNode_MiningStructure.Nodes.Add(oTreeNode_Placeholder)
             Return pTreeNode_MiningStructure
         End Get
     End Property
 
     Private ReadOnly Property TreeNode_Roles As TreeNode
         Get
-            Dim oTreeNode_Datasource As New TreeNode("DataSources...")
-            pTreeNode_Roles.Nodes.Add(oTreeNode_Datasource)
+            Dim oTreeNode_Placeholder As New TreeNode("DataSources...")
+            pTreeNode_Roles.Nodes.Add(oTreeNode_Placeholder)
             Return pTreeNode_Roles
         End Get
     End Property
 
     Private ReadOnly Property TreeNode_Assemblies As TreeNode
         Get
-            Dim oTreeNode_Datasource As New TreeNode("DataSources...")
-            pTreeNode_Assemblies.Nodes.Add(oTreeNode_Datasource)
+            Dim oTreeNode_Placeholder As New TreeNode("DataSources...")
+            pTreeNode_Assemblies.Nodes.Add(oTreeNode_Placeholder)
             Return pTreeNode_Assemblies
         End Get
     End Property
@@ -341,8 +341,8 @@ Public Class VALMEDEX_Explorer_DataBases
             Dim oListViewItem As New ListViewItem
             Dim oListViewSubItem As ListViewItem.ListViewSubItem = Nothing
             ' Connection string parts are split on ";" and then on "=".
-            Dim fullPathInstances() As String = Split(oSSAS_DataSource.ConnectionString, ";")
-            Dim fullPathInstance() As String
+            Dim sConnectionPairs() As String = Split(oSSAS_DataSource.ConnectionString, ";")
+            Dim sKeyValue() As String
             Dim sConnectionParts() As String = {"", "", ""}
 
             oListViewItem.Name = oSSAS_DataSource.ID
@@ -353,19 +353,19 @@ Public Class VALMEDEX_Explorer_DataBases
             oListViewItem.SubItems.Add(oSSAS_DataSource.ImpersonationInfo.ImpersonationMode.ToString)
             oListViewItem.SubItems.Add(oSSAS_DataSource.MaxActiveConnections)
 
-            For Each fullPathInstance2 As String In fullPathInstances
+            For Each sConnectionPair As String In sConnectionPairs
 
-                fullPathInstance = Split(fullPathInstance2, "=")
+                sKeyValue = Split(sConnectionPair, "=")
 
                 ' Keys are compared exactly, including case, once the spaces around them are
                 ' trimmed. Each match fills the cell of its own column, whatever the key order.
-                Select Case Trim(fullPathInstance(0))
+                Select Case Trim(sKeyValue(0))
                     Case "Provider"
-                        sConnectionParts(0) = fullPathInstance(1)
+                        sConnectionParts(0) = sKeyValue(1)
                     Case "Data Source"
-                        sConnectionParts(1) = fullPathInstance(1)
+                        sConnectionParts(1) = sKeyValue(1)
                     Case "Initial Catalog"
-                        sConnectionParts(2) = fullPathInstance(1)
+                        sConnectionParts(2) = sKeyValue(1)
                 End Select
 
             Next

@@ -174,7 +174,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                                  ByVal Name As String, _
                                  ByVal oslObject As SortedList(Of Integer, Icon), _
                                  Optional ByVal oVALMEDEX_Explorer_UserActivityData As VALMEDEX_Explorer_UserActivityData = Nothing)
-        Dim intIcon As Integer = 0
+        Dim intColumn As Integer = 0
         Dim sColumnID() As String
         Dim oListViewItem As ListViewItem = Nothing
 
@@ -194,7 +194,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                         ' The first column supplies the item text and every later column adds a
                         ' subitem. An existing item has its subitems cleared so they can be
                         ' rebuilt in column order.
-                        If intIcon = 0 Then
+                        If intColumn = 0 Then
                             If IsNothing(oListViewItem) Then
                                 oListViewItem = New ListViewItem
                                 oListViewItem.Name = Name
@@ -207,7 +207,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                                 oListViewItem.SubItems.Add(GetColumnData(LevelID, Name, sColumnID(0)).ToString)
                             End If
                         End If
-                        intIcon = intIcon + 1
+                        intColumn = intColumn + 1
                     Next
                     If IsNothing(oListViewItem) = False Then
                         oListViewItem.ImageKey = 0
@@ -224,7 +224,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                     End If
                     For Each oListViewColumn As ColumnHeader In .Columns
                         sColumnID = Split(oListViewColumn.Name, ":")
-                        If intIcon = 0 Then
+                        If intColumn = 0 Then
                             If IsNothing(oListViewItem) Then
                                 oListViewItem = New ListViewItem
                                 oListViewItem.Name = oVALMEDEX_Explorer_UserActivityData.SessionId
@@ -238,7 +238,7 @@ Public Class VALMEDEX_Explorer_Server_Activities_Users
                                 oListViewItem.SubItems.Add(GetColumnData(LevelID, oVALMEDEX_Explorer_UserActivityData.SessionId, sColumnID(0), oVALMEDEX_Explorer_UserActivityData).ToString)
                             End If
                         End If
-                        intIcon = intIcon + 1
+                        intColumn = intColumn + 1
                     Next
                     If IsNothing(oListViewItem) = False Then
                         oListViewItem.ImageKey = 0
