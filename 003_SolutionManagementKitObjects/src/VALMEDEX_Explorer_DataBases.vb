@@ -176,8 +176,9 @@ Public Class VALMEDEX_Explorer_DataBases
                     Select Case FullPath(1)
                         Case "Databases"
                             Select Case FullPath(2)
-                                ' Matched against the database ID, not the display name.
-                                Case Me.SSAS_DataBase.ID
+                                ' Matched against the database name, which the node shows
+                                ' and the tree path holds.
+                                Case Me.SSAS_DataBase.Name
                                     ' Any other folder at level 3 reaches the end of the getter
                                     ' with no Return, so the caller gets Nothing.
                                     Select Case FullPath(3)

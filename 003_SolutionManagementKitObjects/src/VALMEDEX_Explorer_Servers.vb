@@ -7,7 +7,8 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
 
     ''' <summary>
     ''' These hold the object wrappers found during expansion, keyed by each wrapper's index, so
-    ''' later levels and property pages can reach them.
+    ''' later levels and property pages can reach them. Databases are keyed by name instead, as
+    ''' the tree path that looks them up holds node text.
     ''' </summary>
     Private pslDataBases As New SortedList
     Private pslAssemblies As New SortedList
@@ -188,7 +189,7 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
                             pTreeNodeServer.ObjectTreeNode.Nodes.Item("DataBases").Nodes.Add(gSSAS_DataBase.SSAS_DataBase_Node)
                             ' The wrapper whose node the tree shows replaces the one stored
                             ' before, so level 3 and PropertiesPage reach the node in the tree.
-                            Me.pslDataBases(gSSAS_DataBase.SSAS_DataBase_Index) = gSSAS_DataBase
+                            Me.pslDataBases(gSSAS_DataBase.SSAS_DataBase.Name) = gSSAS_DataBase
                         Next
 
                         pTreeNodeServer.ObjectTreeNode.Nodes.Item("Assemblies").Nodes.Clear()

@@ -124,6 +124,16 @@ Public Class VALMEDEX_ExplorerTests
     End Sub
 
     <Fact>
+    Public Sub ADatabaseWhoseIDDiffersFromItsNameShowsItsPageAndDataSources()
+        AddServer("localhost")
+        ' Inventory keeps the ID Inventory_1.
+        Assert.Equal({"Inventory"}, Column(Page(Open("localhost", "Databases", "Inventory")), 0))
+        Dim oFolder As TreeNode = Open("localhost", "Databases", "Inventory", "DataSource")
+        Assert.Equal({"InventoryDW"}, Texts(oFolder))
+        Assert.Equal({"Inventory DW"}, Column(Page(oFolder), 0))
+    End Sub
+
+    <Fact>
     Public Sub SelectingANodeShowsItsPropertyPage()
         AddServer("localhost")
         Open("localhost", "Activities", "Users")
