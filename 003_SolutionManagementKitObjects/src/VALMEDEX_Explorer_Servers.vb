@@ -226,9 +226,10 @@ Public Class VALMEDEX_Explorer_Servers : Implements IDisposable
                                 If icount > 0 Then
                                     Exit Select
                                 End If
-                                pTreeNodeServer.ObjectTreeNode.Nodes.Item("Activities").Nodes.Clear()
                                 icount += 1
-                                pTreeNodeServer.ObjectTreeNode.Nodes.Item("Activities").Nodes.Add(Me.pVALMEDEX_Explorer_Server_Activities_Users(LevelID, FullPath))
+                                ' Reading the Users node rebuilds its users in place. The node
+                                ' stays in the folder, so it stays open while it is expanded.
+                                Dim oTreeNodeUsers As TreeNode = Me.pVALMEDEX_Explorer_Server_Activities_Users(LevelID, FullPath)
                             Case "Databases"
                                 ' A database expanded again gets back what its collapse cleared.
                                 If pslDataBases.ContainsKey(FullPath(2)) = True Then

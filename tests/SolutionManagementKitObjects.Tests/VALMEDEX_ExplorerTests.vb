@@ -183,6 +183,19 @@ Public Class VALMEDEX_ExplorerTests
     End Sub
 
     <Fact>
+    Public Sub UsersExpandedWhileSelectedStaysOpenWithItsUsers()
+        AddServer("localhost")
+        Dim oUsers As TreeNode = Open("localhost", "Activities").Nodes("Users")
+        Page(oUsers)
+
+        oUsers.Expand()
+        Assert.Same(oTree, oUsers.TreeView)
+        Assert.True(oUsers.IsExpanded)
+        ' The expansion read each user's sessions afresh.
+        Assert.Equal(2, oUsers.Nodes("CONTOSO\bob").Nodes.Count)
+    End Sub
+
+    <Fact>
     Public Sub TheExplorersOwnQueriesLeaveNoSessionsOpen()
         Dim sMe As String = Environment.UserDomainName & "\" & Environment.UserName
         AddServer("localhost")
