@@ -1369,27 +1369,31 @@ namespace TorroTix
                 AMO_Key amok = (AMO_Key)treelevel1[n.Name];
                 if (amok.LevelObject is Microsoft.AnalysisServices.Assembly)
                 {
-                    Microsoft.AnalysisServices.Assembly assembly = (Microsoft.AnalysisServices.Assembly)amok.LevelObject;
-                    newnode.SubItems.Add(assembly.Description);
-                    newnode.SubItems.Add(assembly.CreatedTimestamp.ToString());
-                    newnode.SubItems.Add(assembly.LastSchemaUpdate.ToString());
-                    // Assemblies that are not loaded are shown red.
-                    if (assembly.IsLoaded)
-                    {
-                        newnode.BackColor = Color.Transparent;
-                        newnode.ForeColor = Color.Black;
-                    }
-                    else
-                    {
-                        newnode.BackColor = Color.Red;
-                        newnode.ForeColor = Color.White;
-                    }
+                    AddAssemblySubItems(newnode, (Microsoft.AnalysisServices.Assembly)amok.LevelObject);
                 }
 
                 tvp.winlist.Items.Add(newnode);
             }
             gtvp = tvp;
             this.tvs(this, tvp);
+        }
+
+        private void AddAssemblySubItems(ListViewItem newnode, Microsoft.AnalysisServices.Assembly assembly)
+        {
+            newnode.SubItems.Add(assembly.Description);
+            newnode.SubItems.Add(assembly.CreatedTimestamp.ToString());
+            newnode.SubItems.Add(assembly.LastSchemaUpdate.ToString());
+            // Assemblies that are not loaded are shown red.
+            if (assembly.IsLoaded)
+            {
+                newnode.BackColor = Color.Transparent;
+                newnode.ForeColor = Color.Black;
+            }
+            else
+            {
+                newnode.BackColor = Color.Red;
+                newnode.ForeColor = Color.White;
+            }
         }
 
         private void Treeviewproperties_level_2_AS_Database(TreeNode node, string[] sList, Treeview_Properties tvp)
@@ -1687,19 +1691,7 @@ namespace TorroTix
                     newnode.Name = assembly.Name;
                     newnode.Text = assembly.Name;
                     newnode.ImageKey = "Assembly.ico";
-                    newnode.SubItems.Add(assembly.Description);
-                    newnode.SubItems.Add(assembly.CreatedTimestamp.ToString());
-                    newnode.SubItems.Add(assembly.LastSchemaUpdate.ToString());
-                    if (assembly.IsLoaded)
-                    {
-                        newnode.BackColor = Color.Transparent;
-                        newnode.ForeColor = Color.Black;
-                    }
-                    else
-                    {
-                        newnode.BackColor = Color.Red;
-                        newnode.ForeColor = Color.White;
-                    }
+                    AddAssemblySubItems(newnode, assembly);
                     tvp.winlist.Items.Add(newnode);
                     gtvp = tvp;
                     this.tvs(this, tvp);
